@@ -65,6 +65,51 @@ Partial Public Class Talneno_Form_Region
     Private WithEvents labelMxWeek As Microsoft.Office.Interop.Outlook.OlkLabel
     Private WithEvents lblShowAs As Microsoft.Office.Interop.Outlook.OlkLabel
     Private WithEvents fmChkSplit As Microsoft.Office.Interop.Outlook.OlkCheckBox
+    Private WithEvents olkFrameDatesAndDur As Microsoft.Office.Interop.Outlook.OlkFrameHeader
+    Private WithEvents olkFrameProgress As Microsoft.Office.Interop.Outlook.OlkFrameHeader
+    Private WithEvents olkFrameReminder As Microsoft.Office.Interop.Outlook.OlkFrameHeader
+    Private WithEvents olkFrameHeader4 As Microsoft.Office.Interop.Outlook.OlkFrameHeader
+    Private WithEvents olkFrameConstraint As Microsoft.Office.Interop.Outlook.OlkFrameHeader
+
+    ' Control names in the Talneno41 layout.
+    Private Const ctlTotalWork As String = "fmTxtTotalWork"
+    Private Const ctlTotalWorkLabel As String = "fmLabelTW"
+    Private Const ctlActualWork As String = "fmTxtActualWork"
+    Private Const ctlActualWorkLabel As String = "fmLabelAW"
+    Private Const ctlWorkRem As String = "fmTxtWorkRem"
+    Private Const ctlWorkRemLabel As String = "fmLabelWR"
+    Private Const ctlReminder As String = "fmChkReminder"
+    Private Const ctlRemindMinutes As String = "fmCboRemindMinutes"
+    Private Const ctlIgnoreTask As String = "fmChkIgnore"
+    Private Const ctlWorkingHours As String = "fmCboWkingHours"
+    Private Const ctlConType As String = "fmCboConstraint"
+    Private Const ctlShowProj As String = "fmChkShowProject"
+    Private Const ctlTaskList As String = "fmLstTasks"
+    Private Const ctlConDate As String = "fmConstraintDateDTP"
+    Private Const ctlSelectTasks As String = "fmChkSelectTasks"
+    Private Const ctlConTime As String = "fmTxtConTime"
+    Private Const ctlMaxTimePerDay As String = "fmTxtMaxHrs"
+    Private Const ctlMaxTimePerWeek As String = "fmTxtMaxWeek"
+
+    ''' <summary>
+    ''' Subjects are single-line, so a tab never occurs in one. strSortFudge goes in front of the
+    ''' subjects of tasks without a project while projects are shown; it sorts before letters and
+    ''' digits, so those tasks come first.
+    ''' </summary>
+    Private Const taskListClmSep As String = vbTab
+    Private Const strSortFudge As String = "_"
+    Private Const chr34 As String = """"
+
+    Private m_taskProps As TalnenoTask
+    Private m_form As Object
+    Private m_Outlook As Microsoft.Office.Interop.Outlook.Application
+    Private m_MAPI As Microsoft.Office.Interop.Outlook.NameSpace
+    Private m_origConstraint As String
+    Private m_thisSeqID As String
+    Private m_showProject As Boolean
+    Private m_selectTasks As Boolean
+    Private m_errorMsgDone As String
+    Private m_projects As String
 
     Public Sub New(ByVal formRegion As Microsoft.Office.Interop.Outlook.FormRegion)
         MyBase.New(Globals.Factory, formRegion)
@@ -726,6 +771,72 @@ Then
         If m_selectTasks Then PopulateTaskList(POPULATE_LIST.EvenIfNoSelections)
         SetConstraintState(True)
         ProcessComment()
+    End Sub
+
+    Private Enum POPULATE_LIST
+        OnlyIfSelections
+        EvenIfNoSelections
+    End Enum
+
+    ''' <summary>
+    ''' Lists the other tasks of this task's folder that can be linked, sorted by subject, and selects
+    ''' those that carry this task's sequence ID. Tasks that cannot be linked are left out, as the
+    ''' strTaskListEmpty lines say; when none is left, those lines are listed instead, as rows that
+    ''' UpdateTaskSequence reads and skips. OnlyIfSelections fills the list, and ticks Select tasks,
+    ''' only when some task is already linked.
+    ''' </summary>
+    Private Sub PopulateTaskList(ByVal mode As POPULATE_LIST)
+        Dim parentFolder As Folder = OutlookObjLib.GetParent(m_task)
+        If parentFolder Is Nothing Then Return
+        Dim ite As Items = parentFolder.Items
+        Dim taskInfo(ite.Count, 2) As String
+        Dim nRows As Integer = 0
+        Dim numSelected As Integer = 0
+        Dim checkTask As TalnenoTask
+
+        For Each taskBase As TaskItem In ite
+            checkTask = New TalnenoTask(taskBase)
+            If taskBase.EntryID <> m_task.EntryID AndAlso taskBase.Status <> OlTaskStatus.olTaskComplete _
+                    AndAlso Not taskBase.IsRecurring AndAlso taskBase.Ownership <> OlTaskOwnership.olDelegatedTask _
+                    AndAlso taskBase.Status <> OlTaskStatus.olTaskDeferred AndAlso taskBase.Status <> OlTaskStatus.olTaskWaiting _
+                    AndAlso Not checkTask.IgnoreTask AndAlso NoConstraint(checkTask.Constraint) Then
+                Dim subj As String = taskBase.Subject
+                If m_showProject Then
+                    If IsNotBlank(checkTask.TaskProject) Then subj = checkTask.TaskProject & " - " & subj Else subj = strSortFudge & subj
+                End If
+                Dim sel As Boolean = IsNotBlank(m_thisSeqID) AndAlso checkTask.SeqID = m_thisSeqID
+                If sel Then numSelected += 1
+                taskInfo(nRows, 0) = subj
+                taskInfo(nRows, 1) = taskBase.EntryID
+                taskInfo(nRows, 2) = BoolToStr(sel)
+                nRows += 1
+            End If
+            checkTask.Destruct(12)
+            taskBase = Nothing
+        Next
+
+        If mode = POPULATE_LIST.EvenIfNoSelections Or numSelected > 0 Then
+            fmLstTasks.Clear()
+            If nRows = 0 Then
+                Dim emptyLines() As String = {strTaskListEmpty1, strTaskListEmpty2, strTaskListEmpty3, strTaskListEmpty4, strTaskListEmpty5, _
+                                              strTaskListEmpty6, strTaskListEmpty7, strTaskListEmpty8, strTaskListEmpty9}
+                For Each line As String In emptyLines
+                    fmLstTasks.AddItem(TaskInfoAsString(line, "", BoolToStr(False)))
+                Next
+            Else
+                SortTaskInfo(taskInfo, nRows)
+                For row As Integer = 0 To nRows - 1
+                    fmLstTasks.AddItem(TaskInfoAsString(taskInfo(row, 0), taskInfo(row, 1), taskInfo(row, 2)))
+                    fmLstTasks.SetSelected(row, StrToBool(taskInfo(row, 2)))
+                Next
+            End If
+            If mode = POPULATE_LIST.OnlyIfSelections Then
+                m_selectTasks = True
+                Me.fmChkSelectTasks.Value = True
+                SetConstraintState(False)
+                ProcessComment()
+            End If
+        End If
     End Sub
 
     Private Function BoolToStr(ByVal b As Boolean) As String
