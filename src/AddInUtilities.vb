@@ -118,3 +118,20 @@ Imports System.Windows.Forms
   End Property
 
 End Class
+
+<ComVisible(True)> Public Interface IAddInUtilities
+  Sub ReloadOptions()
+  Sub TaskUpdateStarted()
+  Sub TaskUpdateEnded()
+  Sub CTEUpdateStarted()
+  Sub CTEUpdateEnded()
+  Sub ClearOpenTaskList()
+  Sub RegenerateList()
+  Sub UpdateCTElabels()
+  Function GetTaskInfo(ByVal whichInfo As Integer) As String
+  ReadOnly Property Version() As String
+  Enum TaskInfoType
+    infoCategories = 0
+    infoProjects = 1
+  End Enum
+End Interface

@@ -19,6 +19,17 @@ Module ChangeTrackerHelperLib
         FT_NO_ALERT_IF_TASK_NOT_FOUND
     End Enum
 
+    Enum INCLUDE_ADE
+        INCLUDE_ALL_DAY_EVENTS
+        EXCLUDE_ALL_DAY_EVENTS
+    End Enum
+
+    Enum CTE_LIST_SORT
+        CTE_SORT_NONE
+        CTE_SORT_ASCENDING
+        CTE_SORT_DESCENDING
+    End Enum
+
     Private m_labelProcessor As AppLabel = Nothing
 
     Sub ReloadAppLabel()

@@ -39,7 +39,7 @@ Public Module MsgBoxFuncs
     ''' The message is the caller name, then the info if present, then the full exception text
     ''' including the stack.
     ''' </summary>
-    Public Sub MsgBoxEx(ByRef procName As String, ByRef info As String, ByVal ex As Exception)
+    Public Sub MsgBoxEx(ByRef procName As String, Optional ByRef info As String = "", Optional ByVal ex As Exception = Nothing)
         Dim msg As String = procName
         If StringLib.IsNotBlank(info) Then
             msg &= Environment.NewLine & info

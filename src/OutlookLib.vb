@@ -9,7 +9,7 @@ Imports Outlook = Microsoft.Office.Interop.Outlook
 ''' Helpers shared by the add-in for Outlook folders, task constraints, categories, projects and
 ''' work figures. Most lookups return Nothing or an empty string on failure instead of throwing.
 ''' </summary>
-Module OutlookLib
+Public Module OutlookLib
 
     ''' <summary>
     ''' COM error codes this module checks for.
@@ -28,11 +28,13 @@ Module OutlookLib
         FINISH_ON = 2
         FINISH_ON_OR_BEFORE = 3
         WORK_BETWEEN = 4
+        NO_CONSTRAINT = -1
+        INVALID_CONSTRAINT = -2
     End Enum
 
     ''' <summary>
-    ''' CurrentConstraint returns these values cast to TASK_CONSTRAINT, so callers get values
-    ''' outside the named members and must test for them.
+    ''' CurrentConstraint returns these values cast to TASK_CONSTRAINT (NO_CONSTRAINT and
+    ''' INVALID_CONSTRAINT), so callers must test for them.
     ''' </summary>
     Public Const CON_NOT_SET As Long = -1L
     Public Const CON_INVALID As Long = -2L

@@ -33,6 +33,8 @@ Partial Class RibbonCTE
         End Try
     End Sub
 
+    Private components As System.ComponentModel.IContainer
+
     'NOTE: The following procedure is required by the Component Designer
     'It can be modified using the Component Designer.
     'Do not modify it using the code editor.

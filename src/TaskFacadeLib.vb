@@ -86,6 +86,8 @@ Friend Module GlobalLists
     Public g_addingUDFsToNewTask As Boolean = False
     Public g_Outlook As Outlook.Application = Nothing
     Public g_nameSpace As Outlook.NameSpace = Nothing
+    Public g_ThisAddIn As ThisAddIn
+    Public g_NoneLocale As String = ""
     ''' <summary>
     ''' A single shared Random. Instances created in quick succession with the default seed can
     ''' produce the same sequence.
@@ -99,6 +101,7 @@ Partial Friend NotInheritable Class Globals
     Private Sub New()
     End Sub
 
+    Private Shared _ThisAddIn As ThisAddIn
     ''' <summary>
     ''' Can be assigned only once; a second assignment throws NotSupportedException.
     ''' </summary>
@@ -115,6 +118,7 @@ Partial Friend NotInheritable Class Globals
         End Set
     End Property
 
+    Private Shared _factory As Global.Microsoft.Office.Tools.Outlook.Factory
     ''' <summary>
     ''' Can be assigned only once; a second assignment throws NotSupportedException.
     ''' </summary>
@@ -131,6 +135,7 @@ Partial Friend NotInheritable Class Globals
         End Set
     End Property
 
+    Private Shared _ThisRibbonCollection As ThisRibbonCollection
     ''' <summary>
     ''' Built lazily on first read by casting _factory, so Factory must be set before Ribbons is
     ''' read.
