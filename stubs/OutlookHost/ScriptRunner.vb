@@ -143,18 +143,16 @@ Public Class ScriptRunner
 
     ' As an install would: App Paths\Talneno.exe = the scheduler stand-in, HelpFile beside it.
     Private Sub RegisterAppPaths()
-        Dim exe = Environment.GetEnvironmentVariable("TALNENO_EXE")
-        If String.IsNullOrEmpty(exe) Then
-            Dim hostDir = IO.Path.GetDirectoryName(GetType(ScriptRunner).Assembly.Location)
-            Dim config = IO.Path.GetFileName(IO.Path.GetDirectoryName(hostDir))
-            Dim tail = IO.Path.Combine("Talneno", "bin", config, "net48", "Talneno.exe")
-            exe = IO.Path.GetFullPath(IO.Path.Combine(hostDir, "..", "..", "..", "..", tail))
-            Dim dir = hostDir
-            Do While dir IsNot Nothing
-                If IO.File.Exists(IO.Path.Combine(dir, "stubs", tail)) Then exe = IO.Path.Combine(dir, "stubs", tail) : Exit Do
-                dir = IO.Path.GetDirectoryName(dir)
-            Loop
-        End If
+        ' As an install would: hh.exe on PATH, Talneno.exe and its help file under App Paths.
+        Dim hostDir = IO.Path.GetDirectoryName(GetType(ScriptRunner).Assembly.Location)
+        Dim config = IO.Path.GetFileName(IO.Path.GetDirectoryName(hostDir))
+        Dim top = hostDir
+        Do Until IO.Directory.Exists(IO.Path.Combine(top, "stubs", "Talneno"))
+            top = IO.Path.GetDirectoryName(top)
+        Loop
+        Dim stubs = IO.Path.Combine(top, "stubs")
+        Dim exe = IO.Path.Combine(stubs, "Talneno", "bin", config, "net48", "Talneno.exe")
+        Environment.SetEnvironmentVariable("PATH", IO.Path.Combine(stubs, "hh", "bin", config, "net48") & IO.Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
         Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\App Paths\Talneno.exe")
             key.SetValue("", exe)
             key.SetValue("HelpFile", IO.Path.Combine(IO.Path.GetDirectoryName(exe), "Talneno.chm"))
