@@ -152,7 +152,7 @@ Public Class ScriptRunner
         Loop
         Dim stubs = IO.Path.Combine(top, "stubs")
         Dim exe = IO.Path.Combine(stubs, "Talneno", "bin", config, "net48", "Talneno.exe")
-        Environment.SetEnvironmentVariable("PATH", IO.Path.Combine(stubs, "hh", "bin", config, "net48") & IO.Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
+        Environment.SetEnvironmentVariable("PATH", IO.Path.Combine(stubs, "hh", "bin", config, "net48", "path") & IO.Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
         Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\App Paths\Talneno.exe")
             key.SetValue("", exe)
             key.SetValue("HelpFile", IO.Path.Combine(IO.Path.GetDirectoryName(exe), "Talneno.chm"))
