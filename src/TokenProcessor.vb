@@ -83,7 +83,7 @@ Public Class TokenProcessor
 
     ProcessTokens(constCTEsubjectTemplate, newSubject)
 
-    Return (StrComp(constCTEsubjectTemplate,
+    Return (StrComp(newSubject,
                     m_CTE.Subject, CompareMethod.Binary) <> 0)
   End Function
 
