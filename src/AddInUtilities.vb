@@ -26,10 +26,10 @@ Imports System.Windows.Forms
   ''' </summary>
   Public Sub ReloadOptions() Implements IAddInUtilities.ReloadOptions
 
-    m_thisAddIn.SetupItemsEventHandlers()
-
     ' Reset Outlook setting cache so it picks up reloaded values.
     TalnenoSetting.InvalidateSettingsCache()
+
+    m_thisAddIn.SetupItemsEventHandlers()
 
     ' Might have changed the application label via Options Dialog 
     ' therefore need to recreate the reverse label to application string - this is in ChangeTracker.

@@ -1180,6 +1180,7 @@ Public Class OpenTask
               cause = "Please correct the ""<ConType>"" date. Only dates in the range 1/1/1901 to 31/12/2099 are supported."
             End If
           End If
+        End If
           ' Any validation message cancels the save, and the constraint date is then left as
           ' entered.
           If (Len(cause) > 0) Then
@@ -1196,7 +1197,6 @@ Public Class OpenTask
               m_taskProps.SetWorkTo(MergeDateTime(workTo, m_taskProps.WorkToTime), SetUDFcaller.SetUDF_82)
             End If
           End If
-        End If
       End If
     End If
     ' ====================================================================================
