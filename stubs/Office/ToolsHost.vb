@@ -139,13 +139,13 @@ Namespace OutlookStub
             Return If(r Is Nothing, Nothing, NativeOf(r).Page)
         End Function
 
-        ' A ribbon control of the inspector's ribbons, by label ("&" and outer blanks ignored, any case).
+        ' A visible ribbon control of the inspector's ribbons, by label ("&" and outer blanks ignored, any case).
         Public Function FindRibbonControl(ByVal insp As Microsoft.Office.Interop.Outlook.Inspector, ByVal label As String) As Microsoft.Office.Tools.Ribbon.RibbonControl
             For Each r In Ribbons.Where(Function(x) x.Context Is insp)
                 For Each rt In r.Tabs
-                    For Each g In rt.Groups
+                    For Each g In rt.Groups.Where(Function(x) x.Visible)
                         For Each c In g.Items
-                            If SameCaption(c.Label, label) Then Return c
+                            If c.Visible AndAlso SameCaption(c.Label, label) Then Return c
                         Next
                     Next
                 Next

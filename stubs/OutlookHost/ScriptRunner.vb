@@ -91,6 +91,8 @@ Public Class ScriptRunner
                 Item(args(0)).Delete()
             Case "show"
                 m_out.WriteLine(CStr(Item(args(0)).Dump()).TrimEnd())
+                Dim shown = App.InspectorFor(Item(args(0)))
+                If shown IsNot Nothing Then m_out.WriteLine("[window] page=" & shown.CurrentFormPage)
             Case "list"
                 For Each it In Folder(args(0)).Contents()
                     m_out.WriteLine(it.Subject & vbTab & it.EntryID)
@@ -98,6 +100,11 @@ Public Class ScriptRunner
             Case "open"
                 m_window = App.OpenInspector(Item(args(0)))
             Case "close"
+                ' With no name: the explorer window.
+                If args.Count = 0 Then
+                    App.CloseExplorer(Explorer)
+                    Return
+                End If
                 Dim insp = App.InspectorFor(Item(args(0)))
                 If insp Is Nothing Then Throw New ScriptError("no open window on " & args(0))
                 App.CloseInspector(insp)
@@ -135,10 +142,10 @@ Public Class ScriptRunner
             m_out.WriteLine("[option] refused: Interface is the licensed edition's value")
             Return
         End If
-        Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\DalreTo\Talneno\1.0")
-            Dim n As Integer
-            If Integer.TryParse(value, n) Then key.SetValue(name, n, Microsoft.Win32.RegistryValueKind.DWord) Else key.SetValue(name, value)
-        End Using
+        ' Left open: under Mono, closing a key also cuts off the add-in's own open handle on it.
+        Dim key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\DalreTo\Talneno\1.0")
+        Dim n As Integer
+        If Integer.TryParse(value, n) Then key.SetValue(name, n, Microsoft.Win32.RegistryValueKind.DWord) Else key.SetValue(name, value)
     End Sub
 
     ' As an install would: App Paths\Talneno.exe = the scheduler stand-in, HelpFile beside it.
@@ -182,6 +189,9 @@ Public Class ScriptRunner
 
     Private Function Placeholder(ByVal name As String) As String
         If name = "store" Then Return App.Session.Store.StoreID
+        ' A folder's name gives the folder's EntryID (for the folder options).
+        Dim f = App.Session.GetFolder(name)
+        If f IsNot Nothing Then Return f.EntryID
         Return CStr(Item(name).EntryID)
     End Function
 
@@ -246,6 +256,9 @@ Public Class ScriptRunner
         End If
         If value Is Nothing Then c.UserClick() Else c.UserSet(value)
         m_out.WriteLine("[control] " & name & " = " & c.Display)
+        ' Clicking a combo box drops its list down.
+        Dim combo = TryCast(c, OlkComboBoxControl)
+        If value Is Nothing AndAlso combo IsNot Nothing Then m_out.WriteLine("[control] " & name & " list: " & String.Join(" | ", combo.List))
     End Sub
 
     Private Sub CallAutomation(ByVal name As String, ByVal args As String())
