@@ -1,0 +1,99 @@
+' CTEChangeTracker (J4): ticking Completed on a CTE moves its task's progress and status; a moved CTE is pinned.
+Imports Xunit
+
+Public Class CTEChangeTrackerTests
+
+    ' One run for the class: tasks A..E each with their CTEs, ticked one after another; M1 (task A) is dragged.
+    Private Shared ReadOnly Ticks As New Lazy(Of HostScript)(Function() HostRun.Run(
+        "option SubjectTemplate todo", "option CompletedTemplate done", "start",
+        CteScript.LinkedTask("A", 120), CteScript.LinkedTask("B", 240), CteScript.LinkedTask("C", 240),
+        CteScript.LinkedTask("D", 100), CteScript.LinkedTask("E", 120), "set E Status=olTaskWaiting", "save E",
+        CteScript.Cte("A1", "A", "2024-03-04T09:00", "2024-03-04T10:00"),
+        CteScript.Cte("A2", "A", "2024-03-05T09:00", "2024-03-05T10:00"),
+        CteScript.Cte("B1", "B", "2024-03-04T09:00", "2024-03-04T10:00"),
+        CteScript.Cte("C1", "C", "2024-03-04T09:00", "2024-03-04T10:00"),
+        CteScript.Cte("D1", "D", "2024-03-04T09:00", "2024-03-04T10:39"),
+        CteScript.Cte("E1", "E", "2024-03-04T09:00", "2024-03-04T10:00"),
+        CteScript.Cte("E2", "E", "2024-03-05T09:00", "2024-03-05T10:00"),
+        CteScript.Cte("M1", "A", "2024-03-07T09:00", "2024-03-07T10:00", actualStart:="2024-03-07T09:10"),
+        "set A1 Completed=True", "save A1", "show A",
+        "set A2 Completed=True", "save A2", "show A",
+        "answer No", "set B1 Completed=True", "save B1", "show B",
+        "set B1 Completed=False", "save B1", "show B",
+        "answer Yes", "set C1 Completed=True", "save C1", "show C",
+        "set D1 Completed=True", "save D1", "show D",
+        "set E1 Completed=True", "save E1", "show E",
+        "set M1 Start=2024-03-07T11:00", "save M1", "show M1"))
+
+    <Fact>
+    Public Sub TickingCompleted_AddsTheCteWorkToTheTaskAndSetsItsStatus()
+        Dim run = Ticks.Value
+        ' First progress: half the work, In Progress (another CTE is still open), actual start from the CTE.
+        Dim a = HostRun.Printed(run, "show A", 1)
+        Xunit.Assert.Contains("ActualWork=60", a)
+        Xunit.Assert.Contains("PercentComplete=50", a)
+        Xunit.Assert.Contains("Status=olTaskInProgress", a)
+        Xunit.Assert.Contains("Actual Start=2024-03-04T09:00", a)
+        Xunit.Assert.Contains("@AWviaCTE=True", a)
+        ' All the work done: complete.
+        Dim a2 = HostRun.Printed(run, "show A", 2)
+        Xunit.Assert.Contains("ActualWork=120", a2)
+        Xunit.Assert.Contains("Status=olTaskComplete", a2)
+        ' 99 of 100 minutes counts as complete without asking.
+        Xunit.Assert.DoesNotContain(HostRun.Printed(run, "save D1"), Function(l) l.StartsWith("[dialog]"))
+        Xunit.Assert.Contains("Status=olTaskComplete", HostRun.Printed(run, "show D"))
+        ' A waiting task keeps its status but gets the progress.
+        Dim e = HostRun.Printed(run, "show E")
+        Xunit.Assert.Contains("Status=olTaskWaiting", e)
+        Xunit.Assert.Contains("PercentComplete=50", e)
+    End Sub
+
+    <Fact>
+    Public Sub TickingTheLastOpenCte_AsksWhetherTheTaskIsComplete()
+        Dim run = Ticks.Value
+        Xunit.Assert.Contains("[dialog] Is task ""B"" now complete?", HostRun.Printed(run, "save B1", 1))
+        Dim b = HostRun.Printed(run, "show B", 1)
+        Xunit.Assert.Contains("PercentComplete=25", b)
+        Xunit.Assert.Contains("Status=olTaskInProgress", b)
+        Xunit.Assert.Contains("[dialog] Is task ""C"" now complete?", HostRun.Printed(run, "save C1"))
+        Xunit.Assert.Contains("Status=olTaskComplete", HostRun.Printed(run, "show C"))
+    End Sub
+
+    <Fact>
+    Public Sub UntickingRemovesTheWorkAndNoProgressLeftIsNotStarted()
+        Dim b = HostRun.Printed(Ticks.Value, "show B", 2)
+        Xunit.Assert.Contains("ActualWork=0", b)
+        Xunit.Assert.Contains("PercentComplete=0", b)
+        Xunit.Assert.Contains("Status=olTaskNotStarted", b)
+    End Sub
+
+    ' Dragged two hours later: the actual times shift by the same amount (keeping the 10-minute offset), the CTE is pinned and marked "^".
+    <Fact>
+    Public Sub MovedCte_ShiftsItsActualTimesAndIsPinned()
+        Dim m = HostRun.Printed(Ticks.Value, "show M1")
+        Xunit.Assert.Contains("@Start=2024-03-07T11:10", m)
+        Xunit.Assert.Contains("@End=2024-03-07T12:00", m)
+        Xunit.Assert.Contains("@SnapStart=2024-03-07T11:00", m)
+        Xunit.Assert.Contains("@Pinned=True", m)
+        Xunit.Assert.Contains("Subject=^todo", m)
+    End Sub
+
+End Class
+
+' Script lines for tasks and the CTEs the scheduler writes for them.
+Friend Module CteScript
+
+    ' A task linked to its CTEs as the scheduler leaves it (@TaskEntryID = its EntryID, CTEs as appointments).
+    Function LinkedTask(ByVal name As String, ByVal totalWork As Integer) As String
+        Return "task " & name & " TotalWork=" & totalWork & vbLf & "set " & name & " @TaskEntryID={" & name & "} @CTEs=1" & vbLf & "save " & name
+    End Function
+
+    ' A timed CTE of task in the output calendar, snapped to start..end.
+    Function Cte(ByVal name As String, ByVal task As String, ByVal start As String, ByVal [end] As String,
+                 Optional ByVal completed As Boolean = False, Optional ByVal actualStart As String = Nothing) As String
+        Dim minutes = CInt((Date.Parse([end]) - Date.Parse(start)).TotalMinutes)
+        Return $"appointment {name} Start={start} End={[end]} @TaskEntryID={{{task}}} @TaskStoreID={{store}} @Start={If(actualStart, start)} @End={[end]} " &
+               $"@SnapStart={start} @SnapEnd={[end]} Completed={completed} @Completed={completed} Work={minutes} @CreatedByTalneno=0 @Pinned=False"
+    End Function
+
+End Module
