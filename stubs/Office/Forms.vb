@@ -207,9 +207,9 @@ Namespace OutlookStub
             Return d.Year >= 4501
         End Function
 
-        Protected Shared Function FormatValue(ByVal value As Object) As String
+        Protected Shared Function FormatValue(ByVal value As Object, Optional ByVal dateFormat As String = "yyyy-MM-dd HH:mm") As String
             If value Is Nothing Then Return ""
-            If TypeOf value Is Date Then Return If(IsNone(CDate(value)), "None", CDate(value).ToString("yyyy-MM-dd HH:mm", Globalization.CultureInfo.InvariantCulture))
+            If TypeOf value Is Date Then Return If(IsNone(CDate(value)), "None", CDate(value).ToString(dateFormat, Globalization.CultureInfo.InvariantCulture))
             Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
         End Function
     End Class
@@ -453,7 +453,7 @@ Namespace OutlookStub
         End Property
 
         Friend Overrides Sub ShowField(ByVal value As Object)
-            If TypeOf value Is Date AndAlso Not IsNone(CDate(value)) Then m_text = CDate(value).ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) Else m_text = FormatValue(value)
+            m_text = FormatValue(value, "yyyy-MM-dd")
         End Sub
 
         Public Overrides Sub UserSet(ByVal value As String)
@@ -497,7 +497,7 @@ Namespace OutlookStub
         End Property
 
         Friend Overrides Sub ShowField(ByVal value As Object)
-            If TypeOf value Is Date AndAlso Not IsNone(CDate(value)) Then m_text = CDate(value).ToString("HH:mm", Globalization.CultureInfo.InvariantCulture) Else m_text = FormatValue(value)
+            m_text = FormatValue(value, "HH:mm")
         End Sub
 
         Public Overrides Sub UserSet(ByVal value As String)

@@ -9,14 +9,18 @@ Namespace OutlookStub
         Friend Gone As Boolean
         Friend ReadOnly Values As New Dictionary(Of String, Object)
         Friend ReadOnly Props As OutlookUserProperties
+        Private ReadOnly m_fields As String()
         Private m_inWrite As Boolean
 
-        Protected Sub New(folder As OutlookFolder)
+        Protected Sub New(folder As OutlookFolder, fields As String(), objectClass As Microsoft.Office.Interop.Outlook.OlObjectClass)
             Me.Folder = folder
+            m_fields = fields
+            [Class] = objectClass
             Props = New OutlookUserProperties(Me)
         End Sub
 
-        Protected MustOverride ReadOnly Property Fields As String()
+        Public ReadOnly Property [Class] As Microsoft.Office.Interop.Outlook.OlObjectClass
+
         Protected MustOverride Sub OnWrite(ByRef cancel As Boolean)
         Protected Friend MustOverride Sub OnPropertyChange(name As String)
         Protected Friend MustOverride Sub OnCustomPropertyChange(name As String)
@@ -72,14 +76,14 @@ Namespace OutlookStub
             End If
         End Sub
 
-        Protected ReadOnly Property ParentFolder As Object
+        Public ReadOnly Property Parent As Object
             Get
                 Return If(Gone, Nothing, Folder)
             End Get
         End Property
 
         Friend Function BuiltIn(name As String) As Reflection.PropertyInfo
-            Dim f = Fields.FirstOrDefault(Function(x) String.Equals(x, name, StringComparison.OrdinalIgnoreCase))
+            Dim f = m_fields.FirstOrDefault(Function(x) String.Equals(x, name, StringComparison.OrdinalIgnoreCase))
             Return If(f Is Nothing, Nothing, [GetType]().GetProperty(f))
         End Function
 
@@ -106,7 +110,7 @@ Namespace OutlookStub
 
         Public Function Dump() As String
             Dim sb As New Text.StringBuilder
-            For Each f In Fields.Except({"EntryID", "MessageClass"})
+            For Each f In m_fields.Except({"EntryID", "MessageClass"})
                 sb.Append(f).Append("="c).AppendLine(Show(GetField(f)))
             Next
             For Each u In Props.List
@@ -128,18 +132,12 @@ Namespace OutlookStub
         Public Event CustomPropertyChange(Name As String) Implements Microsoft.Office.Interop.Outlook.TaskItem.CustomPropertyChange
 
         Friend Sub New(folder As OutlookFolder)
-            MyBase.New(folder)
+            MyBase.New(folder, FieldNames, Microsoft.Office.Interop.Outlook.OlObjectClass.olTask)
             Init("Subject", "", "TotalWork", 0, "ActualWork", 0, "PercentComplete", 0,
                  "Status", Microsoft.Office.Interop.Outlook.OlTaskStatus.olTaskNotStarted, "StartDate", NoDate, "DueDate", NoDate,
                  "Importance", Microsoft.Office.Interop.Outlook.OlImportance.olImportanceNormal, "Categories", "", "ReminderSet", False,
                  "IsRecurring", False, "Ownership", Microsoft.Office.Interop.Outlook.OlTaskOwnership.olNewTask, "Body", "")
         End Sub
-
-        Protected Overrides ReadOnly Property Fields As String()
-            Get
-                Return FieldNames
-            End Get
-        End Property
 
         Protected Overrides Sub OnWrite(ByRef cancel As Boolean)
             RaiseEvent Write(cancel)
@@ -360,18 +358,6 @@ Namespace OutlookStub
             End Get
         End Property
 
-        Public ReadOnly Property Parent As Object
-            Get
-                Return ParentFolder
-            End Get
-        End Property
-
-        Public ReadOnly Property [Class] As Microsoft.Office.Interop.Outlook.OlObjectClass
-            Get
-                Return Microsoft.Office.Interop.Outlook.OlObjectClass.olTask
-            End Get
-        End Property
-
         Public Sub Save() Implements Microsoft.Office.Interop.Outlook.TaskItem.Save
             SaveItem()
         End Sub
@@ -396,17 +382,11 @@ Namespace OutlookStub
         Public Event CustomPropertyChange(Name As String) Implements Microsoft.Office.Interop.Outlook.AppointmentItem.CustomPropertyChange
 
         Friend Sub New(folder As OutlookFolder)
-            MyBase.New(folder)
+            MyBase.New(folder, FieldNames, Microsoft.Office.Interop.Outlook.OlObjectClass.olAppointment)
             Dim t = Date.Now
             t = t.Date.AddMinutes(30 * (Math.Floor(t.TimeOfDay.TotalMinutes / 30) + 1))
             Init("Subject", "", "Start", t, "End", t.AddMinutes(30), "AllDayEvent", False, "Body", "")
         End Sub
-
-        Protected Overrides ReadOnly Property Fields As String()
-            Get
-                Return FieldNames
-            End Get
-        End Property
 
         Protected Overrides Sub OnWrite(ByRef cancel As Boolean)
         End Sub
@@ -517,18 +497,6 @@ Namespace OutlookStub
         Public ReadOnly Property PropertyAccessor As Microsoft.Office.Interop.Outlook.PropertyAccessor Implements Microsoft.Office.Interop.Outlook.AppointmentItem.PropertyAccessor
             Get
                 Return m_accessor
-            End Get
-        End Property
-
-        Public ReadOnly Property Parent As Object
-            Get
-                Return ParentFolder
-            End Get
-        End Property
-
-        Public ReadOnly Property [Class] As Microsoft.Office.Interop.Outlook.OlObjectClass
-            Get
-                Return Microsoft.Office.Interop.Outlook.OlObjectClass.olAppointment
             End Get
         End Property
 

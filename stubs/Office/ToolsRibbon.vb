@@ -44,9 +44,8 @@ Namespace Microsoft.Office.Tools.Ribbon
         End Sub
     End Class
 
-    Public Class RibbonTab
-        Public ReadOnly Property ControlId As New RibbonControlId
-        Public ReadOnly Property Groups As New List(Of RibbonGroup)
+    ' What tabs, groups and controls have in common; layout is a no-op here.
+    Public MustInherit Class RibbonComponent
         Public Property Label As String
         Public Property Name As String
 
@@ -58,28 +57,23 @@ Namespace Microsoft.Office.Tools.Ribbon
 
         Public Sub PerformLayout()
         End Sub
+    End Class
+
+    Public Class RibbonTab
+        Inherits RibbonComponent
+        Public ReadOnly Property ControlId As New RibbonControlId
+        Public ReadOnly Property Groups As New List(Of RibbonGroup)
     End Class
 
     Public Class RibbonGroup
+        Inherits RibbonComponent
         Public ReadOnly Property Items As New List(Of RibbonControl)
-        Public Property Label As String
-        Public Property Name As String
         Public Property Position As RibbonPosition
         Public Property Visible As Boolean = True
-
-        Public Sub SuspendLayout()
-        End Sub
-
-        Public Sub ResumeLayout(ByVal performLayout As Boolean)
-        End Sub
-
-        Public Sub PerformLayout()
-        End Sub
     End Class
 
     Public Class RibbonControl
-        Public Property Label As String
-        Public Property Name As String
+        Inherits RibbonComponent
         Public Property KeyTip As String
         Public Property SuperTip As String
         Public Property Position As RibbonPosition
