@@ -79,21 +79,3 @@ Public Class CTEChangeTrackerTests
     End Sub
 
 End Class
-
-' Script lines for tasks and the CTEs the scheduler writes for them.
-Friend Module CteScript
-
-    ' A task linked to its CTEs as the scheduler leaves it (@TaskEntryID = its EntryID, CTEs as appointments).
-    Function LinkedTask(ByVal name As String, ByVal totalWork As Integer) As String
-        Return "task " & name & " TotalWork=" & totalWork & vbLf & "set " & name & " @TaskEntryID={" & name & "} @CTEs=1" & vbLf & "save " & name
-    End Function
-
-    ' A timed CTE of task in the output calendar, snapped to start..end.
-    Function Cte(ByVal name As String, ByVal task As String, ByVal start As String, ByVal [end] As String,
-                 Optional ByVal completed As Boolean = False, Optional ByVal actualStart As String = Nothing) As String
-        Dim minutes = CInt((Date.Parse([end]) - Date.Parse(start)).TotalMinutes)
-        Return $"appointment {name} Start={start} End={[end]} @TaskEntryID={{{task}}} @TaskStoreID={{store}} @Start={If(actualStart, start)} @End={[end]} " &
-               $"@SnapStart={start} @SnapEnd={[end]} Completed={completed} @Completed={completed} Work={minutes} @CreatedByTalneno=0 @Pinned=False"
-    End Function
-
-End Module

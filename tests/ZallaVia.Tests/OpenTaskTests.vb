@@ -114,20 +114,3 @@ Public Class OpenTaskTests
     End Sub
 
 End Class
-
-' Runs host scripts and picks out what one command printed.
-Friend Module HostRun
-
-    Function Run(ParamArray lines As String()) As HostScript
-        Return New HostScript(String.Join(vbLf, lines) & vbLf & "quit" & vbLf)
-    End Function
-
-    ' The lines printed by the nth command echoed exactly as command (without the echo).
-    Function Printed(ByVal run As HostScript, ByVal command As String, Optional ByVal nth As Integer = 1) As String()
-        Dim parts = (vbLf & run.Output.Replace(vbCr, "")).Split({vbLf & "> "}, StringSplitOptions.None)
-        Dim hits = parts.Where(Function(p) p.Split(CChar(vbLf))(0) = command).ToList()
-        Xunit.Assert.True(hits.Count >= nth, "no " & nth & ". '" & command & "' in:" & vbLf & run.Output)
-        Return hits(nth - 1).Split(CChar(vbLf)).Skip(1).ToArray()
-    End Function
-
-End Module
