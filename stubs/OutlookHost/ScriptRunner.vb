@@ -1,4 +1,4 @@
-' Stand-in for Outlook's user: plays the script commands (DESIGN.md "The host") on the Outlook stand-in and the loaded add-in.
+' Stand-in for Outlook's user: plays the script commands (README, "Start") on the Outlook stand-in and the loaded add-in.
 ''' <summary>
 ''' Makes the store and one explorer on Tasks, registers the scheduler's App Paths entry, then runs
 ''' commands one a line, echoing each ("> cmd") and printing dialogs, show/list/call results and
