@@ -148,7 +148,6 @@ Public Class ScriptRunner
         If Integer.TryParse(value, n) Then key.SetValue(name, n, Microsoft.Win32.RegistryValueKind.DWord) Else key.SetValue(name, value)
     End Sub
 
-    ' As an install would: App Paths\Talneno.exe = the scheduler stand-in, HelpFile beside it.
     Private Sub RegisterAppPaths()
         ' As an install would: hh.exe on PATH, Talneno.exe and its help file under App Paths.
         Dim hostDir = IO.Path.GetDirectoryName(GetType(ScriptRunner).Assembly.Location)
