@@ -12,6 +12,8 @@ Public Class ScriptRunner
     Private m_selection As New List(Of Object)
     Private m_menu As OutlookCommandBar
     Private m_window As OutlookInspector
+    ' The running scheduler's hidden marker window ("scheduler start").
+    Private m_scheduler As Form
 
     Public Sub New(ByVal output As IO.TextWriter)
         m_out = output
@@ -131,6 +133,18 @@ Public Class ScriptRunner
                 App.Session.PickFolderAnswer = Folder(args(0))
             Case "call"
                 CallAutomation(args(0), args.Skip(1).ToArray())
+            Case "category"
+                App.Session.CategoryNames.AddRange(args)
+            Case "scheduler"
+                ' Stop (or start again): the window goes, once the message loop has sent that to X11.
+                If m_scheduler IsNot Nothing Then m_scheduler.Dispose()
+                m_scheduler = Nothing
+                Application.DoEvents()
+                If args(0).ToLowerInvariant() = "start" Then
+                    ' As the scheduler does: a hidden window whose title the add-in looks for; asking for its handle makes the X11 window.
+                    m_scheduler = New Form With {.Text = "@Talneno@", .ShowInTaskbar = False}
+                    If m_scheduler.Handle = IntPtr.Zero Then Throw New ScriptError("no scheduler window")
+                End If
             Case Else
                 Throw New ScriptError("unknown command " & cmd)
         End Select

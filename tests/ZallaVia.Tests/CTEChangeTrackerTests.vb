@@ -67,6 +67,18 @@ Public Class CTEChangeTrackerTests
         Xunit.Assert.Contains("Status=olTaskNotStarted", b)
     End Sub
 
+    ' A CTE ticked while the running scheduler updates CTEs is left alone; with the scheduler gone the add-in ends the update itself.
+    <Fact>
+    Public Sub CteUpdateInProgress_IgnoresChangesOnlyWhileTheSchedulerRuns()
+        Dim run = HostRun.Run("start", CteScript.LinkedTask("S", 120),
+                              CteScript.Cte("S1", "S", "2024-03-04T09:00", "2024-03-04T10:00"),
+                              CteScript.Cte("S2", "S", "2024-03-05T09:00", "2024-03-05T10:00"),
+                              "scheduler start", "call CTEUpdateStarted", "set S1 Completed=True", "save S1", "show S",
+                              "scheduler stop", "set S2 Completed=True", "save S2", "show S")
+        Xunit.Assert.Contains("ActualWork=0", HostRun.Printed(run, "show S"))
+        Xunit.Assert.Contains("ActualWork=60", HostRun.Printed(run, "show S", 2))
+    End Sub
+
     ' Dragged two hours later: the actual times shift by the same amount (keeping the 10-minute offset), the CTE is pinned and marked "^".
     <Fact>
     Public Sub MovedCte_ShiftsItsActualTimesAndIsPinned()

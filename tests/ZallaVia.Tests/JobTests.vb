@@ -148,12 +148,14 @@ Public Class JobTests
     Public Sub J10_ExplorerTrackingAndToolbar()
         Dim run = HostRun.Run("version 12.0.0.6680", "folder Other tasks", "start",
                        "task O1 TotalWork=60 Split=True ""Ignore Task=False"" in Other", "switch Other", "select O1",
-                       "set O1 ActualWork=30", "save O1", "show O1", "click Tas&kline", "close")
+                       "set O1 ActualWork=30", "save O1", "show O1", "click Tas&kline", "scheduler start", "click Tas&kline", "close")
         Dim o1 = HostRun.Printed(run, "show O1")
         Xunit.Assert.Contains("Status=olTaskInProgress", o1)
         Xunit.Assert.Contains("Work Remaining=30", o1)
         Xunit.Assert.Contains("@PrevAW=30", o1)
-        Xunit.Assert.StartsWith("Talneno", run.StubLog)
+        ' Started once; pressed again while the scheduler's window is up, it says so and starts none.
+        Xunit.Assert.Equal({"Talneno "}, run.StubLog.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        Xunit.Assert.Equal({"[dialog] Talneno is already running.", "[answer] OK"}, HostRun.Printed(run, "click Tas&kline", 2).Where(Function(l) l <> "").ToArray())
     End Sub
 
     <Fact>
@@ -165,7 +167,9 @@ Public Class JobTests
                        "option TasksFolder {Other}/{store}", "option LabelMap ""<Not Started Tasks>,5,<Completed Tasks>,2""",
                        "task O0 TotalWork=60 in Other", "call ReloadOptions", "task O1 TotalWork=60 in Other", "show O0", "show O1",
                        "call UpdateCTElabels", "show a", "open T1", "call ClearOpenTaskList", "set T1 TotalWork=90", "show T1",
-                       "call RegenerateList", "set T1 TotalWork=120", "show T1")
+                       "call RegenerateList", "set T1 TotalWork=120", "show T1",
+                       "task L TotalWork=60 in Other", "scheduler start", "call TaskUpdateStarted", "set L ActualWork=30", "save L", "show L",
+                       "call TaskUpdateEnded", "set L ActualWork=40", "save L", "show L")
         Xunit.Assert.Contains("[result] 4.0", HostRun.Printed(run, "call Version"))
         Xunit.Assert.Contains("[result] Work,Home", HostRun.Printed(run, "call GetTaskInfo 0"))
         Xunit.Assert.Contains("[result] ""Alpha"",""Beta""", HostRun.Printed(run, "call GetTaskInfo 1"))
@@ -175,6 +179,9 @@ Public Class JobTests
         Xunit.Assert.Contains("Label=5", HostRun.Printed(run, "show a"))
         Xunit.Assert.Contains("Work Remaining=0", HostRun.Printed(run, "show T1"))
         Xunit.Assert.Contains("Work Remaining=120", HostRun.Printed(run, "show T1", 2))
+        ' While the scheduler runs and updates tasks, their changes are left alone; after TaskUpdateEnded they are processed.
+        Xunit.Assert.Contains("@PrevAW=0", HostRun.Printed(run, "show L"))
+        Xunit.Assert.Contains("@PrevAW=40", HostRun.Printed(run, "show L", 2))
     End Sub
 
     <Fact>

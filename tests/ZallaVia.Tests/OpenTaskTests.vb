@@ -48,14 +48,15 @@ Public Class OpenTaskTests
         Xunit.Assert.Contains("Scheduled Start=4501-01-01T00:00", HostRun.Printed(run, "show Ign"))
     End Sub
 
-    ' The host has no Outlook categories, so the CategoryCombo can only be cancelled or left empty: both refuse the save.
     <Fact>
     Public Sub Write_ForceCategoryAsksForNewTasksAndClearedCategoriesOnly()
-        Dim run = HostRun.Run("option ForceCategory 1", "start",
-                              "task Cat TotalWork=60 Categories=Work", "task New TotalWork=60",
+        Dim run = HostRun.Run("option ForceCategory 1", "category Home Garden", "start", "answer Garden", "task Fence TotalWork=30", "show Fence",
+                              "task Cat TotalWork=60 Categories=Work", "answer Cancel", "task New TotalWork=60",
                               "open Cat", "answer Cancel", "set Cat Categories="""" ActualWork=30", "save Cat", "close Cat", "show Cat",
                               "open New", "set New ActualWork=30", "save New", "close New", "show New")
-        ' A new task (ItemAdd's save) without categories is asked for one.
+        ' A new task (ItemAdd's save) without categories is asked for one from Outlook's list.
+        Xunit.Assert.Contains("[answer] Garden + OK", HostRun.Printed(run, "task Fence TotalWork=30"))
+        Xunit.Assert.Contains("Categories=Garden", HostRun.Printed(run, "show Fence"))
         Xunit.Assert.Contains("[dialog] Please enter a Category for task ""New"" ", HostRun.Printed(run, "task New TotalWork=60"))
         Xunit.Assert.DoesNotContain(HostRun.Printed(run, "task Cat TotalWork=60 Categories=Work"), Function(l) l.StartsWith("[dialog]"))
         ' An existing task whose categories were cleared is asked; Cancel refuses the save.
