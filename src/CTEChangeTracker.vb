@@ -371,11 +371,10 @@ Public Class CTEChangeTracker
                 'If the CTE's task's EntryID is blank, we know the user has deleted the linked TalnenoTask.
                 'Just update the CTE. The task is now an independent VTask
                 Dim parentEntryID As String = CTEprops.TaskEntryID
-                ' The warning appears only when TaskEntryID is empty. With an EntryID present, no
-                ' message is shown even though no task was found.
-                If StringLib.IsNotNullOrEmpty(parentEntryID) Then
+                ' The warning appears only when TaskEntryID is set but no task was found for it.
+                If String.IsNullOrEmpty(parentEntryID) Then
 
-                    'We know the task still exists, so don't report any error.
+                    'The link was removed with the task, so don't report any error.
                     bReportError = False
                 End If
                 If bReportError = True Then
@@ -485,8 +484,8 @@ GetOut:
         Dim newStatus As Outlook.OlTaskStatus?
 
         ' Work is in minutes. For example, 30 minutes done on a 600-minute task gives deltaPC 5.
-        ' Convert.ToInt32 rounds halves to even.
-        Dim deltaPC As Double = 100 * workDone.TotalMinutes / Convert.ToDouble(oldTW)
+        ' Convert.ToInt32 rounds halves to even. A task with no total work gets no percentage.
+        Dim deltaPC As Double = If(oldTW <> 0, 100 * workDone.TotalMinutes / Convert.ToDouble(oldTW), 0)
         Dim newPC As Integer = Convert.ToInt32(Convert.ToDouble(oldPC) + deltaPC)
 
         'Assume that both PercentComplete and ActualWork values will be updated to newPC and newAW

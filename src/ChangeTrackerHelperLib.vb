@@ -235,7 +235,7 @@ Module ChangeTrackerHelperLib
         Dim filterStr As String = "?"
 
         Try
-            folder.UserDefinedProperties.Add("@TaskEntryID", OlUserPropertyType.olText)
+            If folder.UserDefinedProperties.Item("@TaskEntryID") Is Nothing Then folder.UserDefinedProperties.Add("@TaskEntryID", OlUserPropertyType.olText)
             filterStr = "[@TaskEntryID] = """ & taskEntryID & """"
             task = folder.Items.Find(filterStr)
         Catch ex As System.Exception
@@ -455,6 +455,9 @@ Module ChangeTrackerHelperLib
                                 UpdateSubjectAndLabel(taskProps, topCTEapp, bottomCTEcomplete, False)
                                 deletedCTE.Delete()
 
+                            Else
+                                ' The earlier entry is kept, so a run merged later starts here.
+                                topCTEstart = bottomCTEstart
                             End If
                         Else
                             ' Current CTE (which may be complete) is separated from the other CTE
@@ -465,7 +468,7 @@ Module ChangeTrackerHelperLib
                         End If
 
                         ' The bottom entry becomes the top for the next comparison. topCTEstart
-                        ' keeps the run's start unless the entries were separated.
+                        ' keeps the run's start unless the entries were separated or not merged.
                         topCTEend = bottomCTEend
                         topCTEcomplete = bottomCTEcomplete
                         deletedCTE = bottomCTE

@@ -44,7 +44,7 @@ Public Module GlobalFuncs
 
     'return true if x is odd
     Public Function IsOdd(ByVal x As Integer) As Boolean
-        Return (x Mod 2) = 1
+        Return (x Mod 2) <> 0
     End Function
 
     'return true if x is even
@@ -270,6 +270,8 @@ Public Module GlobalFuncs
                 End Try
                 If proc Is Nothing Then
                     MsgBoxOK("Unable to start Talneno scheduler.\n<msg>", "<msg>", ex, MessageBoxIcon.Error)
+                Else
+                    proc.Dispose()
                 End If
             End If
 
@@ -284,8 +286,8 @@ Public Module GlobalFuncs
 
 
     ''' <summary>
-    ''' With a topic, hh.exe opens that page of the configured help file. Without one, hh.exe is
-    ''' started with no file argument.
+    ''' With a topic, hh.exe opens that page of the configured help file. Without one, it opens
+    ''' the help file itself.
     ''' </summary>
     Public Sub ShowHelp(Optional ByVal topic As String = "")
 
@@ -297,7 +299,7 @@ Public Module GlobalFuncs
 
         Else
             ' no topic specified, launch help file's Contents page
-            Process.Start("hh.exe")
+            Process.Start("hh.exe", TalnenoSetting.HelpFilePathname)
             Return
         End If
 
@@ -323,6 +325,7 @@ Public Module GlobalFuncs
         key = Registry.LocalMachine.OpenSubKey(subKey)
         If key IsNot Nothing Then
             retVal = key.GetValue(valueName)
+            key.Close()
         End If
         If retVal Is Nothing Then
             retVal = defaultVal

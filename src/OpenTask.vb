@@ -298,9 +298,9 @@ Public Class OpenTask
         currCon = CInt(OutlookLib.CurrentConstraint(m_taskProps, False))
 
         ' Constraint codes 0 and 1 are handled as start constraints and higher codes as finish
-        ' constraints. A task date moves only if it still equals the previous constraint date, so
-        ' dates the user set apart are kept.
-        If (currCon <= 1) Then
+        ' constraints; with none, the previous constraint decides. A task date moves only if it
+        ' still equals the previous constraint date, so dates the user set apart are kept.
+        If (currCon >= 0 And currCon <= 1) Then
           ' check constraint start
           If (DateTime.Compare(m_task.StartDate, m_prevConDate) = 0) Then
             setStart = True
@@ -551,6 +551,7 @@ Public Class OpenTask
           Else
             m_task.Categories = selCategory
           End If
+          combo.Dispose()
         End If
       End If
 
@@ -819,7 +820,7 @@ Public Class OpenTask
         ' letter.
         If (IsNumeric(sA1)) Then
           letter = ""
-          number = Convert.ToInt32(sA1)
+          If Not Integer.TryParse(sA1, number) Then number = -1
         End If
       Else
         If (Len(sA1) >= 2) Then
@@ -828,7 +829,7 @@ Public Class OpenTask
           If (Len(sNum) > 0 And Not IsNumeric(sNum)) Then
             isOK = False
           Else
-            number = Convert.ToInt32(sNum)
+            If Not Integer.TryParse(sNum, number) Then number = -1
             If (number < 0 Or number > 99) Then
               isOK = False
             End If
@@ -1000,7 +1001,7 @@ Public Class OpenTask
         If (m_task.TotalWork > 0 And m_origTotalWork = 0) Then
           ' Disable TotalWork change because we have just set it in write event
           m_origTotalWork = 1
-          If (m_TotalWorkRestored <> #1/1/4501# And (Now - m_TotalWorkRestored).Seconds <= 1) Then
+          If (m_TotalWorkRestored <> #1/1/4501# And (Now - m_TotalWorkRestored).TotalSeconds <= 1) Then
             Exit Select
           End If
           ' The time IgnoreTask was cleared is recorded so that an Ignore Task = True arriving
@@ -1080,7 +1081,7 @@ Public Class OpenTask
       Case "Ignore Task"
         ' Reverts an Ignore Task set to True that comes straight after the TotalWork handler
         ' cleared it, then clears the timestamp so this happens only once.
-        If (m_ignoreUnset <> #1/1/4501# And m_taskProps.IgnoreTask And (Now - m_ignoreUnset).Seconds <= 0) Then
+        If (m_ignoreUnset <> #1/1/4501# And m_taskProps.IgnoreTask And (Now - m_ignoreUnset).TotalSeconds <= 0) Then
           m_ignoreUnset = #1/1/4501#
           Me.m_taskProps.SetIgnoreTask(False, SetUDFcaller.SetUDF_15)
         End If

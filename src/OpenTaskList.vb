@@ -733,6 +733,7 @@ Public Class OpenTaskList
                     End If
                 Else
                     ' Has wrong message class.
+                    taskItem = Nothing
                 End If
             End If
 

@@ -98,6 +98,8 @@ Public Class OutlookUDF
         Dim res As Boolean = False
         If (UDFs IsNot Nothing) Then
             Dim udf As Outlook.UserProperty = CheckOrAddUDF(result, UDFs, UDFname, UDFtype, addUDF)
+            ' A field the item lacks and that was not added is left unwritten.
+            If (udf Is Nothing) Then Return False
             Dim existingValue As Object = udf.Value
             Dim match As Boolean
             If (UDFtype = Outlook.OlUserPropertyType.olNumber) Then

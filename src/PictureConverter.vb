@@ -17,7 +17,9 @@ Public Class PictureConverter
     End Function
 
     Public Shared Function IconToPictureDisp(ByVal icon As Icon) As stdole.IPictureDisp
-        Return ImageToPictureDisp(icon.ToBitmap())
+        Using bmp As Bitmap = icon.ToBitmap()
+            Return ImageToPictureDisp(bmp)
+        End Using
     End Function
 
     Public Shared Function PictureDispToImage(ByVal picture As stdole.IPictureDisp) As Image

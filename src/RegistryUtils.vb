@@ -32,7 +32,7 @@ Public Module RegistryUtils
                 m_TalnenoOptionsKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(TALNENO_OPTIONS_REG_KEY)
             End If
             If (m_TalnenoOptionsKey Is Nothing) Then ' if neither Option setting key exists, try create user key (needed Vista and up)
-                Microsoft.Win32.Registry.CurrentUser.CreateSubKey(TALNENO_OPTIONS_REG_KEY)
+                Microsoft.Win32.Registry.CurrentUser.CreateSubKey(TALNENO_OPTIONS_REG_KEY)?.Close()
                 m_TalnenoOptionsKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(TALNENO_OPTIONS_REG_KEY, True)
             End If
         End If
@@ -68,19 +68,20 @@ Public Module RegistryUtils
 
     ''' <summary>
     ''' A DWORD is read back as a signed Integer, so a stored value above Int32.MaxValue arrives
-    ''' negative and CUInt throws OverflowException.
+    ''' negative and its bits are taken as they are.
     ''' </summary>
     Public Function GetTalnenoOptionUDWORD(ByVal valueName As String, ByVal defaultVal As Integer) As UInteger
-        Return CUInt(RegistryUtils.GetTalnenoOption(valueName, defaultVal))
+        Return BitConverter.ToUInt32(BitConverter.GetBytes(CInt(RegistryUtils.GetTalnenoOption(valueName, defaultVal))), 0)
     End Function
 
     ''' <summary>
     ''' Expects the 8-byte REG_BINARY written by SaveTalnenoOptionInt64; a shorter array makes
-    ''' ToInt64 throw.
+    ''' ToInt64 throw. A value not saved yet gives defaultVal.
     ''' </summary>
     Public Function GetTalnenoOptionInt64(ByVal valueName As String, ByVal defaultVal As Integer) As Int64
         Dim bytes As Byte()
-        bytes = DirectCast(RegistryUtils.GetTalnenoOption(valueName, defaultVal), Byte())
+        bytes = TryCast(RegistryUtils.GetTalnenoOption(valueName, defaultVal), Byte())
+        If (bytes Is Nothing) Then Return defaultVal
         Return BitConverter.ToInt64(bytes, 0)
     End Function
 
@@ -105,7 +106,7 @@ Public Module RegistryUtils
         Try
             talnenoOptionsRegKey_.SetValue(valueName, newValue, Microsoft.Win32.RegistryValueKind.DWord)
         Catch ex As System.Exception
-            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
         End Try
     End Sub
 
@@ -113,9 +114,9 @@ Public Module RegistryUtils
         Dim talnenoOptionsRegKey_ As Microsoft.Win32.RegistryKey
         talnenoOptionsRegKey_ = RegistryUtils.TalnenoOptionsRegKey
         Try
-            talnenoOptionsRegKey_.SetValue(valueName, newValue, Microsoft.Win32.RegistryValueKind.DWord)
+            talnenoOptionsRegKey_.SetValue(valueName, BitConverter.ToInt32(BitConverter.GetBytes(newValue), 0), Microsoft.Win32.RegistryValueKind.DWord)
         Catch ex As System.Exception
-            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
         End Try
     End Sub
 
@@ -129,7 +130,7 @@ Public Module RegistryUtils
             bytes = BitConverter.GetBytes(newValue)
             talnenoOptionsRegKey_.SetValue(valueName, bytes, Microsoft.Win32.RegistryValueKind.Binary)
         Catch ex As System.Exception
-            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
         End Try
     End Sub
 
@@ -145,7 +146,7 @@ Public Module RegistryUtils
         Try
             talnenoOptionsRegKey_.SetValue(valueName, newValue, Microsoft.Win32.RegistryValueKind.String)
         Catch ex As System.Exception
-            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
         End Try
     End Sub
 
@@ -163,10 +164,11 @@ Public Module RegistryUtils
             Assert.AssertTrue(regKey IsNot Nothing, Assert.AssertIDs.ASSERT_549)
             If (regKey IsNot Nothing) Then
                 regKey.SetValue(valueName, newValue, Microsoft.Win32.RegistryValueKind.String)
-                regKey.Close()
             End If
         Catch ex As System.Exception
-            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & regKey.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & regKey?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+        Finally
+            If (regKey IsNot Nothing) Then regKey.Close()
         End Try
     End Sub
 
@@ -182,10 +184,11 @@ Public Module RegistryUtils
             Assert.AssertTrue(regKey IsNot Nothing, Assert.AssertIDs.ASSERT_550)
             If (regKey IsNot Nothing) Then
                 regKey.SetValue(valueName, newValue, Microsoft.Win32.RegistryValueKind.DWord)
-                regKey.Close()
             End If
         Catch ex As System.Exception
-            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & regKey.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & regKey?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+        Finally
+            If (regKey IsNot Nothing) Then regKey.Close()
         End Try
     End Sub
 

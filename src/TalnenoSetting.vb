@@ -79,8 +79,8 @@ Public Module TalnenoSetting
         m_completedMsTemplate = UNSET_STRING
 
         m_initialPage = INITIAL_TOP_PAGE.TP_INVALID
-        m_regStage = REG_STAGE.REG_STAGE_NONE
-        m_matchHours = WKING_HRS_MATCH.MATCH_CAT_PROJ
+        m_regStage = CType(-1, REG_STAGE)
+        m_matchHours = CType(-1, WKING_HRS_MATCH)
         m_snapMinutes = -1
         m_copyCatsToProject = -1
     End Sub
@@ -145,7 +145,7 @@ Public Module TalnenoSetting
 
     Private m_TalnenoPro As Int64 = -1
     Private Const regStage = "Stage"
-    Private m_regStage As REG_STAGE = REG_STAGE.REG_STAGE_NONE
+    Private m_regStage As REG_STAGE = CType(-1, REG_STAGE)
     Public Enum DONT_TELL_ME As Long
         AS_CANT_FIND_CTEs = 262144
     End Enum
@@ -231,7 +231,7 @@ Public Module TalnenoSetting
     Private m_TalnenoTabAllFoldersInvalid As Boolean = True
 
     Private m_initialPage As INITIAL_TOP_PAGE = INITIAL_TOP_PAGE.TP_INVALID
-    Private m_matchHours As WKING_HRS_MATCH = WKING_HRS_MATCH.MATCH_CAT_PROJ
+    Private m_matchHours As WKING_HRS_MATCH = CType(-1, WKING_HRS_MATCH)
     Private m_copyCatsToProject As Integer = -1
 
     Private m_tasksFolder As String = UNSET_STRING

@@ -110,6 +110,8 @@ Partial Public Class Talneno_Form_Region
     Private m_selectTasks As Boolean
     Private m_errorMsgDone As String
     Private m_projects As String
+    ' Set while m_task_Write saves the task, so the Write that this save raises returns at once.
+    Private m_savingInWrite As Boolean
 
     Public Sub New(ByVal formRegion As Microsoft.Office.Interop.Outlook.FormRegion)
         MyBase.New(Globals.Factory, formRegion)
@@ -273,7 +275,7 @@ Partial Public Class Talneno_Form_Region
             UpdateProjects()
         End If
 
-        m_taskProps.Destruct(1)
+        If m_taskProps IsNot Nothing Then m_taskProps.Destruct(1)
 
         ' Dropping the COM references and forcing a collection lets the runtime release its
         ' wrappers for the form, the item and the application now, rather than at some later
@@ -1053,10 +1055,13 @@ Then
     Private Sub m_task_Write(ByRef Cancel As Boolean) Handles m_task.Write
         ' Passing False leaves the stored constraint string untidied. Cancel is never set here, so
         ' the save always goes ahead.
+        If m_savingInWrite Then Return
         Dim currConIndex As Integer = CurrentConstraint(False)
         If UpdateTaskSequence(currConIndex) Then
             m_thisSeqID = m_taskProps.SeqID
+            m_savingInWrite = True
             m_task.Save()
+            m_savingInWrite = False
         End If
         ' This is refreshed after every save, whatever UpdateTaskSequence returned.
         m_origConstraint = GetRawConstraint(m_taskProps)

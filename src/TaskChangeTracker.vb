@@ -191,6 +191,7 @@ Public Class TaskChangeTracker
                 taskProps.SetPrefix("", SetUDFcaller.SetUDF_95)
 
                 taskProps.SetMissedCon(0, SetUDFcaller.SetUDF_96)
+                userWantsToSaveItem = True
             End If
 
             If TalnenoSetting.clearSchedDatesIfIgnored Then
@@ -714,6 +715,7 @@ Public Class TaskChangeTracker
                 If Not actualStart = actStart Then
                     ' the actual start date / time of the CTE must be modified
                     moveCTEto(CTEprops1, actualStart, iSnapMins)
+                    ChangeTrackerHelperLib.SaveCTE(aiCTE)
                 End If
                 ' This wrapper is separate from the one the loop below creates for the same item.
                 CTEprops1.Destruct()

@@ -231,6 +231,7 @@ Public NotInheritable Class ThisAddIn
             Me.btnComplete = Nothing
             Me.btnTaskComplete = Nothing
             Me.btnOpenTask = Nothing
+            Me.btnPinned = Nothing
 
 
             ' Forces a collection so the released COM wrappers are finalised now rather than

@@ -116,6 +116,8 @@ Namespace OutlookStub
             For Each u In Props.List
                 sb.Append(u.Name).Append("="c).AppendLine(Show(u.Value))
             Next
+            ' Like Outlook's Saved property, shown only for changes made since the last save.
+            If Dirty Then sb.AppendLine("Saved=False")
             Return sb.ToString()
         End Function
     End Class

@@ -4,6 +4,7 @@ Imports Xunit
 Public Class CTEChangeTrackerTests
 
     ' One run for the class: tasks A..E each with their CTEs, ticked one after another; M1 (task A) is dragged.
+    ' Z has no total work, G1 lacks @CreatedByTalneno, and X1..X3 touch (X1 has notes) when X4 is ticked.
     Private Shared ReadOnly Ticks As New Lazy(Of HostScript)(Function() HostRun.Run(
         "option SubjectTemplate todo", "option CompletedTemplate done", "start",
         CteScript.LinkedTask("A", 120), CteScript.LinkedTask("B", 240), CteScript.LinkedTask("C", 240),
@@ -23,7 +24,15 @@ Public Class CTEChangeTrackerTests
         "answer Yes", "set C1 Completed=True", "save C1", "show C",
         "set D1 Completed=True", "save D1", "show D",
         "set E1 Completed=True", "save E1", "show E",
-        "set M1 Start=2024-03-07T11:00", "save M1", "show M1"))
+        "set M1 Start=2024-03-07T11:00", "save M1", "show M1",
+        CteScript.LinkedTask("Z", 0), CteScript.Cte("Z1", "Z", "2024-03-04T09:00", "2024-03-04T10:00"), "set Z1 Completed=True", "save Z1", "show Z",
+        CteScript.LinkedTask("G", 120), CteScript.Cte("G1", "G", "2024-03-04T09:00", "2024-03-04T10:00").Replace(" @CreatedByTalneno=0", ""),
+        CteScript.Cte("G2", "G", "2024-03-05T09:00", "2024-03-05T10:00"), "set G1 Completed=True", "save G1", "show G",
+        CteScript.LinkedTask("X", 240), CteScript.Cte("X1", "X", "2024-03-04T09:00", "2024-03-04T10:00", completed:=True) & " Body=notes",
+        CteScript.Cte("X2", "X", "2024-03-04T10:00", "2024-03-04T11:00", completed:=True),
+        CteScript.Cte("X3", "X", "2024-03-04T11:00", "2024-03-04T12:00", completed:=True),
+        CteScript.Cte("X4", "X", "2024-03-05T09:00", "2024-03-05T10:00"), "answer No", "set X4 Completed=True", "save X4",
+        "show X1", "show X3", "list Calendar"))
 
     <Fact>
     Public Sub TickingCompleted_AddsTheCteWorkToTheTaskAndSetsItsStatus()
@@ -46,6 +55,23 @@ Public Class CTEChangeTrackerTests
         Dim e = HostRun.Printed(run, "show E")
         Xunit.Assert.Contains("Status=olTaskWaiting", e)
         Xunit.Assert.Contains("PercentComplete=50", e)
+        ' No total work: the work is added and the task is complete; a CTE without a Talneno field is still ticked.
+        Xunit.Assert.DoesNotContain(HostRun.Printed(run, "save Z1"), Function(l) l.StartsWith("[dialog]"))
+        Xunit.Assert.Contains("Status=olTaskComplete", HostRun.Printed(run, "show Z"))
+        Xunit.Assert.DoesNotContain(HostRun.Printed(run, "save G1"), Function(l) l.StartsWith("[dialog]"))
+        Xunit.Assert.Contains("ActualWork=60", HostRun.Printed(run, "show G"))
+    End Sub
+
+    ' An entry with notes is never merged away; the blank entries after it merge from its end, not its start.
+    <Fact>
+    Public Sub TouchingCtes_MergeOnlyFromAnEntryWithoutNotes()
+        Dim run = Ticks.Value
+        Xunit.Assert.Contains("End=2024-03-04T10:00", HostRun.Printed(run, "show X1"))
+        Dim x3 = HostRun.Printed(run, "show X3")
+        Xunit.Assert.Contains("Start=2024-03-04T10:00", x3)
+        Xunit.Assert.Contains("@Start=2024-03-04T10:00", x3)
+        Xunit.Assert.Contains("End=2024-03-04T12:00", x3)
+        Xunit.Assert.DoesNotContain(HostRun.Printed(run, "list Calendar"), Function(l) l.StartsWith("X2" & vbTab))
     End Sub
 
     <Fact>

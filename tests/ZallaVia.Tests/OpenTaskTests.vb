@@ -22,7 +22,7 @@ Public Class OpenTaskTests
             "SO|Constraint=""Start on"" ""Constraint Date""=2100-01-04T00:00",
             "Day|""Min Split""=60 ""Max Time Per Day""=30",
             "Week|""Min Split""=60 ""Max Time Per Day""=120 ""Max Time Per Week""=30",
-            "Pri|A1=1X",
+            "Pri|A1=1X", "Dec|A1=A1.5", "Num|A1=1.5",
             "Day0|""Min Split""=60 ""Max Time Per Week""=30",
             "Ign|""Ignore Task""=True ""Scheduled Start""=2024-03-04T09:00 A1=1X ""Min Split""=60 ""Max Time Per Day""=30 Constraint=""Work between"""}
         Dim lines As New List(Of String) From {"start"}
@@ -36,8 +36,10 @@ Public Class OpenTaskTests
         Xunit.Assert.Contains("[dialog] Please correct the ""Start on"" date. Only dates in the range 1/1/1901 to 31/12/2099 are supported.", HostRun.Printed(run, "save SO"))
         Xunit.Assert.Contains("[dialog] Task ""Day"": Max time per day must be greater than or equal to Minimum split.", HostRun.Printed(run, "save Day"))
         Xunit.Assert.Contains("[dialog] Task ""Week"": Max time per week must be greater than or equal to Minimum split.", HostRun.Printed(run, "save Week"))
-        Xunit.Assert.Contains("[dialog] Please check the value you have entered for 'Priority (A1)'. This must start with a letter, A-Z, optionally followed by a number in the range 0 to 99. For example, A05, B52, P45 etc", HostRun.Printed(run, "save Pri"))
-        For Each t In {"WB", "SO", "Day", "Week", "Pri"}
+        For Each t In {"Pri", "Dec", "Num"}
+            Xunit.Assert.Contains("[dialog] Please check the value you have entered for 'Priority (A1)'. This must start with a letter, A-Z, optionally followed by a number in the range 0 to 99. For example, A05, B52, P45 etc", HostRun.Printed(run, "save " & t))
+        Next
+        For Each t In {"WB", "SO", "Day", "Week", "Pri", "Dec", "Num"}
             Xunit.Assert.Contains("@PrevAW=0", HostRun.Printed(run, "show " & t))
         Next
         ' No per-day limit: the per-week limit is not checked either, and the save goes through.

@@ -71,6 +71,8 @@ Public Class SettingsTests
                 Xunit.Assert.False(TalnenoSetting.syncPriA1)              ' -5001 marks an absent value
                 Xunit.Assert.Equal(0, TalnenoSetting.snapMinutes)         ' zero is a valid value
                 Xunit.Assert.Equal(TalnenoSetting.INITIAL_TOP_PAGE.TP_TASK, TalnenoSetting.initialPage)
+                Xunit.Assert.Equal(TalnenoSetting.REG_STAGE.REG_STAGE_DONE, TalnenoSetting.stage)
+                Xunit.Assert.Equal(TalnenoSetting.WKING_HRS_MATCH.MATCH_PROJ_ONLY, TalnenoSetting.matchHours)
                 Xunit.Assert.Equal("A,B", TalnenoSetting.projects)
                 Xunit.Assert.Equal("E/S", TalnenoSetting.tasksFolder)
                 Xunit.Assert.Equal("", TalnenoSetting.SubjectTemplate)    ' empty is not absent
@@ -82,7 +84,7 @@ Public Class SettingsTests
                 Xunit.Assert.True(TalnenoSetting.closeCTE)
             End Sub,
             "closeCTE", 0, "KeepProgressRecord", -1, "MSallDayEvents", 2, "SyncPriA1", -5001, "SnapMinutes", 0,
-            "InitialPage", 0, "Projects3", "  A,B  ", "TasksFolder", "E/S", "SubjectTemplate", "",
+            "InitialPage", 0, "Stage", 9, "MatchHours", 2, "Projects3", "  A,B  ", "TasksFolder", "E/S", "SubjectTemplate", "",
             "CompletedTemplate", "[Done] <TaskSubject>")
     End Sub
 

@@ -47,7 +47,7 @@ Public Class TaskChangeTrackerTests
     End Sub
 
     ' Deferred, waiting and ignored tasks lose the subject prefix and missed-constraint mark, and (clearSchedDatesIfIgnored) their
-    ' scheduled dates; an in-progress task keeps them.
+    ' scheduled dates, and are saved; an in-progress task keeps them.
     <Theory>
     <InlineData(1, "4501-01-01T00:00")>
     <InlineData(0, "2024-03-04T09:00")>
@@ -67,11 +67,34 @@ Public Class TaskChangeTrackerTests
             Xunit.Assert.Contains("@Prefix=", shown)
             Xunit.Assert.Contains("Missed Constraint=0", shown)
             Xunit.Assert.Contains("Scheduled Start=" & scheduledStart, shown)
+            Xunit.Assert.DoesNotContain("Saved=False", shown)
         Next
         Dim n = HostRun.Printed(run, "show N")
         Xunit.Assert.Contains("Subject=! N", n)
         Xunit.Assert.Contains("Missed Constraint=30", n)
         Xunit.Assert.Contains("Scheduled Start=2024-03-04T09:00", n)
+    End Sub
+
+    ' First progress on a task whose actual start was entered earlier: its first CTE, already complete, moves there and is saved.
+    <Fact>
+    Public Sub FirstProgress_MovesTheFirstCteToTheActualStart()
+        Dim run = HostRun.Run("start", CteScript.LinkedTask("M", 120), "set M ""Actual Start""=2024-03-04T08:30", "save M",
+                              CteScript.Cte("M1", "M", "2024-03-04T09:00", "2024-03-04T10:00", completed:=True),
+                              CteScript.Cte("M2", "M", "2024-03-05T09:00", "2024-03-05T10:00"),
+                              "set M ActualWork=60", "save M", "show M1")
+        Dim m1 = HostRun.Printed(run, "show M1")
+        Xunit.Assert.Contains("Start=2024-03-04T08:30", m1)
+        Xunit.Assert.Contains("End=2024-03-04T09:30", m1)
+        Xunit.Assert.DoesNotContain("Saved=False", m1)
+    End Sub
+
+    ' After a finished reschedule (Stage 9) a task whose CTEs are missing alerts once: the alert is recorded in AlertStatus64.
+    <Fact>
+    Public Sub CtesMissingAfterFinishedReschedule_AlertOnce()
+        Dim run = HostRun.Run("option Stage 9", "start", CteScript.LinkedTask("N", 120), CteScript.LinkedTask("N2", 120),
+                              "answer No", "set N ActualWork=60", "save N", "set N2 ActualWork=60", "save N2")
+        Xunit.Assert.Contains(HostRun.Printed(run, "save N", 2), Function(l) l.StartsWith("[dialog] Talneno is unable to locate this task's calendar task entries") AndAlso l.Contains("reschedule process"))
+        Xunit.Assert.DoesNotContain(HostRun.Printed(run, "save N2", 2), Function(l) l.StartsWith("[dialog]"))
     End Sub
 
 End Class
