@@ -996,7 +996,6 @@ Then
 
                 Try
                     errStr = ""
-                    isOK = False
                     madeChange = False
                     tSubject = tInfo(0)
                     tEntryID = tInfo(1)
@@ -1007,7 +1006,6 @@ Then
                         thisSelected = fmLstTasks.GetSelected(thisTask)
                         thisSeqID = ""
                         thisTaskProps = New TalnenoTask(thisTask_TI)
-                        isOK = True
                         If thisSelected Then thisSeqID = m_thisSeqID
                         If thisTaskProps.SetSeqID(thisSeqID, SetUDFcaller.SetUDF_21) Then SaveTask(thisTask_TI)
                         thisTask_TI = Nothing
