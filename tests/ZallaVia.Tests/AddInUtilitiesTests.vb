@@ -1,4 +1,4 @@
-' AddInUtilities (J11): GetTaskInfo with a value other than 0 (categories) or 1 (projects).
+' AddInUtilities: GetTaskInfo with a value other than 0 (categories) or 1 (projects).
 Imports Xunit
 
 Public Class AddInUtilitiesTests

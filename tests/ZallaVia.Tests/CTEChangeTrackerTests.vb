@@ -1,4 +1,4 @@
-' CTEChangeTracker (J4): ticking Completed on a CTE moves its task's progress and status; a moved CTE is pinned.
+' CTEChangeTracker: ticking Completed on a CTE moves its task's progress and status; a moved CTE is pinned.
 Imports Xunit
 
 Public Class CTEChangeTrackerTests

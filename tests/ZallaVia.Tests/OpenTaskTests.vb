@@ -1,4 +1,4 @@
-' OpenTask on a task open in a window (J5): what Write refuses, A1 / ABC / @99 / Importance, constraint date <-> start / due.
+' OpenTask on a task open in a window: what Write refuses, A1 / ABC / @99 / Importance, constraint date <-> start / due.
 ' Every run is the Standard edition. None of Write's checks is Pro-only (the page hides the max-time fields in Standard,
 ' but stored values are still checked); working-hours matching is Pro-only, so Standard leaves Working Hours blank.
 Imports Xunit

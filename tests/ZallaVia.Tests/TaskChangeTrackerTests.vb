@@ -1,4 +1,4 @@
-' TaskChangeTracker (J3): a saved progress change spreads the work done over the task's CTEs; ignored tasks are cleaned up.
+' TaskChangeTracker: a saved progress change spreads the work done over the task's CTEs; ignored tasks are cleaned up.
 Imports Xunit
 
 Public Class TaskChangeTrackerTests

@@ -1,10 +1,10 @@
 Imports Xunit
 
-' One test per job of JOBS.md: the host runs the job's script from its start.
-Public Class JobTests
+' The host loads the add-in and plays a user's actions from a script.
+Public Class HostTests
 
     <Fact>
-    Public Sub J1_StartupWatchesTheConfiguredFolders()
+    Public Sub StartupWatchesTheConfiguredFolders()
         Dim run = HostRun.Run("folder ""Work Tasks"" tasks", "folder ""Done Tasks"" tasks", "folder Plan calendar",
                        "option TasksFolder {Work Tasks}/{store}", "option CompletedTasksFolder {Done Tasks}/{store}",
                        "option MoveCompletedTasks 1", "option OutputCalFolder {Plan}/{store}", "start",
@@ -18,7 +18,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J2_NewTaskGetsTheTalnenoFields()
+    Public Sub NewTaskGetsTheTalnenoFields()
         Dim run = HostRun.Run("start", "task T0 TotalWork=0", "task T1 TotalWork=90", "show T0", "show T1")
         Dim t0 = HostRun.Printed(run, "show T0"), t1 = HostRun.Printed(run, "show T1")
         Xunit.Assert.Equal(40, t1.SkipWhile(Function(l) Not l.StartsWith("Body=")).Count() - 1)
@@ -29,7 +29,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J3_ProgressSpreadsOverTheCTEs()
+    Public Sub ProgressSpreadsOverTheCTEs()
         Dim run = HostRun.Run("option LabelMap ""<Not Started Tasks>,5,<Completed Tasks>,2""", "start", "task T1 TotalWork=180",
                        "set T1 @TaskEntryID={T1} @CTEs=1", "save T1",
                        CteScript.Cte("a", "T1", "2030-03-04T09:00", "2030-03-04T10:00"), CteScript.Cte("b", "T1", "2030-03-05T09:00", "2030-03-05T10:00"),
@@ -48,7 +48,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J4_CTEChangesUpdateTheTask()
+    Public Sub CTEChangesUpdateTheTask()
         Dim run = HostRun.Run("start", "task T1 TotalWork=240", "set T1 @TaskEntryID={T1} @CTEs=1", "save T1",
                        CteScript.Cte("a", "T1", "2030-03-04T09:00", "2030-03-04T10:00"), CteScript.Cte("b", "T1", "2030-03-04T10:00", "2030-03-04T11:00"),
                        CteScript.Cte("c", "T1", "2030-03-05T09:00", "2030-03-05T10:00"),
@@ -66,7 +66,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J5_OpenTaskKeepsFieldsInStepAndChecksTheSave()
+    Public Sub OpenTaskKeepsFieldsInStepAndChecksTheSave()
         Dim run = HostRun.Run("option UpdateStartAndDue 1", "option SyncPriA1 1", "option ForceCategory 1", "start",
                        "task T1 TotalWork=120 StartDate=2030-03-04 DueDate=2030-03-08 Categories=Work", "open T1",
                        "control fmCboConstraint ""Start on""", "control fmConstraintDateDTP 2030-03-06", "show T1",
@@ -88,7 +88,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J6_FirstActivationShowsTheTalnenoPage()
+    Public Sub FirstActivationShowsTheTalnenoPage()
         Dim run = HostRun.Run("option InitialPage 1", "start", "task N1 TotalWork=60", "task N2 TotalWork=60 ""Body=some notes""",
                        "task I1 TotalWork=0", "open N1", "show N1", "open N2", "show N2", "open I1", "show I1")
         Xunit.Assert.Contains("[window] page=Talneno AddIn 2007.Talneno Form Region", HostRun.Printed(run, "show N1"))
@@ -97,7 +97,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J7_TalnenoPage()
+    Public Sub TalnenoPage()
         Dim run = HostRun.Run("option Projects3 ""Alpha,3,Beta,3""", "start", "folder Other tasks",
                        "task T1 TotalWork=60 Project=Gamma StartDate=2030-03-04", "task T2 TotalWork=60 Project=Gamma",
                        "task T3 TotalWork=60", "task O1 TotalWork=60 in Other", "open T1", "control fmCboProject",
@@ -118,7 +118,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J8_CTEWindowRibbon()
+    Public Sub CTEWindowRibbon()
         Dim run = HostRun.Run("start", "task T1 TotalWork=120", "set T1 @TaskEntryID={T1} @CTEs=1", "save T1",
                        CteScript.Cte("a", "T1", "2030-03-04T09:00", "2030-03-04T10:00"), "appointment Lunch Start=2030-03-04T12:00 End=2030-03-04T13:00",
                        "open Lunch", "click ""Open Task""", "close Lunch", "open a", "click Complete", "click Pin", "show a",
@@ -135,7 +135,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J9_ContextMenuOpenTask()
+    Public Sub ContextMenuOpenTask()
         Dim run = HostRun.Run("start", "task T1 TotalWork=120", "set T1 @TaskEntryID={T1} @CTEs=1", "save T1",
                        CteScript.Cte("a", "T1", "2030-03-04T09:00", "2030-03-04T10:00"), "appointment Lunch Start=2030-03-04T12:00 End=2030-03-04T13:00",
                        "switch Calendar", "select Lunch", "menu", "menu close", "select a Lunch", "menu", "click ""Open Task""", "show T1")
@@ -145,7 +145,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J10_ExplorerTrackingAndToolbar()
+    Public Sub ExplorerTrackingAndToolbar()
         Dim run = HostRun.Run("version 12.0.0.6680", "folder Other tasks", "start",
                        "task O1 TotalWork=60 Split=True ""Ignore Task=False"" in Other", "switch Other", "select O1",
                        "set O1 ActualWork=30", "save O1", "show O1", "click Tas&kline", "scheduler start", "click Tas&kline", "close")
@@ -159,7 +159,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J11_AutomationService()
+    Public Sub AutomationService()
         Dim run = HostRun.Run("folder Other tasks", "start", "task T1 TotalWork=60 ""Categories=Work, Home"" Project=Alpha",
                        "task T2 TotalWork=60 Categories=Work Project=Beta", "set T1 @TaskEntryID={T1}", "save T1",
                        CteScript.Cte("a", "T1", "2030-03-04T09:00", "2030-03-04T10:00"),
@@ -185,7 +185,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J12_ClosedWindowsLeaveTheLists()
+    Public Sub ClosedWindowsLeaveTheLists()
         Dim run = HostRun.Run("start", "task T1 TotalWork=60", "open T1", "set T1 TotalWork=90", "close T1", "set T1 TotalWork=120", "show T1",
                        "open T1", "set T1 TotalWork=150", "close T1", "show T1", "close")
         Xunit.Assert.Contains("Work Remaining=90", HostRun.Printed(run, "show T1"))
