@@ -24,8 +24,7 @@ Public Class DBWin
     ''' Otherwise it returns NULL.
     ''' </summary>
     Private Function DBWinHWND() As IntPtr
-        Dim retVal As IntPtr = CType(Nothing, IntPtr)
-        retVal = Win32.FindWindowByClass("DebugWindow")
+        Dim retVal As IntPtr = Win32.FindWindowByClass("DebugWindow")
         If retVal <> Win32.NULL Then
             retVal = Win32.GetWindow(retVal, Win32.GW_CHILD)
             If retVal <> Win32.NULL Then
@@ -43,8 +42,7 @@ Public Class DBWin
         m_windowText.Append(str)
         Win32.SendMessage(m_hWnd, Win32.WM_SETTEXT, Win32.NULL, m_windowText.ToString())
 
-        'WM_VSCROLL, SB_BOTTOM
-        Win32.SendMessage(m_hWnd, &H115, New IntPtr(7), Win32.NULL)
+        Win32.SendMessage(m_hWnd, Win32.WM_VSCROLL, New IntPtr(Win32.SB_BOTTOM), Win32.NULL)
     End Sub
 
     Public Sub debugOutln(ByRef str As String)

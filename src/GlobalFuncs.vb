@@ -258,18 +258,18 @@ Public Module GlobalFuncs
                          "<exe>", sTalnenoScheduler, MessageBoxIcon.Error)
                 Exit Sub
             Else
-                Dim ex As String = ""
+                Dim errMsg As String = ""
                 Dim proc As Process = Nothing
                 Try
-                    ' An exception and a Nothing result both end in the same message. ex stays
+                    ' An exception and a Nothing result both end in the same message. errMsg stays
                     ' empty when no exception was thrown.
                     proc = Process.Start(sTalnenoScheduler, cmdLineParams)
 
                 Catch exc As Exception
-                    ex = exc.ToString
+                    errMsg = exc.ToString
                 End Try
                 If proc Is Nothing Then
-                    MsgBoxOK("Unable to start Talneno scheduler.\n<msg>", "<msg>", ex, MessageBoxIcon.Error)
+                    MsgBoxOK("Unable to start Talneno scheduler.\n<msg>", "<msg>", errMsg, MessageBoxIcon.Error)
                 Else
                     proc.Dispose()
                 End If
@@ -321,8 +321,7 @@ Public Module GlobalFuncs
         ' as-is, whatever its registry type.
         Dim retVal As Object = Nothing
 
-        Dim key As RegistryKey = Nothing
-        key = Registry.LocalMachine.OpenSubKey(subKey)
+        Dim key As RegistryKey = Registry.LocalMachine.OpenSubKey(subKey)
         If key IsNot Nothing Then
             retVal = key.GetValue(valueName)
             key.Close()

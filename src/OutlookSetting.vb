@@ -97,8 +97,7 @@ Module OutlookSetting
 
     Public Function GetCalRemindDefault() As Integer
         Dim regKey As RegistryKey
-        ' The 15-minute default depends on OUTLOOK_2013 being 15.
-        Dim default_remind As Integer = OUTLOOK_2013    ' default is 15 minutes
+        Dim default_remind As Integer = 15    ' default is 15 minutes
         Dim remind As Integer = default_remind
 
         regKey = Registry.CurrentUser.OpenSubKey(calOptionsRegKey)

@@ -46,13 +46,13 @@ Public Module RegistryUtils
     End Function
 
     Public Function GetTalnenoOption(ByVal valueName As String, ByVal defaultVal As Object) As Object
-        Dim talnenoOptionsRegKey_ As Microsoft.Win32.RegistryKey
-        talnenoOptionsRegKey_ = RegistryUtils.TalnenoOptionsRegKey
-        If (talnenoOptionsRegKey_ Is Nothing) Then
+        Dim optionsKey As Microsoft.Win32.RegistryKey
+        optionsKey = RegistryUtils.TalnenoOptionsRegKey
+        If (optionsKey Is Nothing) Then
             Return defaultVal
         End If
         ' GetValue returns defaultVal when the value name is absent.
-        Return talnenoOptionsRegKey_.GetValue(valueName, defaultVal)
+        Return optionsKey.GetValue(valueName, defaultVal)
     End Function
 
     Public Function GetTalnenoOptionString(ByVal valueName As String, ByVal defaultVal As String) As String
@@ -101,36 +101,36 @@ Public Module RegistryUtils
     ''' not rethrown; the other Save routines behave the same.
     ''' </summary>
     Public Sub SaveTalnenoOptionIDWORD(ByVal valueName As String, ByVal newValue As Integer)
-        Dim talnenoOptionsRegKey_ As Microsoft.Win32.RegistryKey
-        talnenoOptionsRegKey_ = RegistryUtils.TalnenoOptionsRegKey
+        Dim optionsKey As Microsoft.Win32.RegistryKey
+        optionsKey = RegistryUtils.TalnenoOptionsRegKey
         Try
-            talnenoOptionsRegKey_.SetValue(valueName, newValue, Microsoft.Win32.RegistryValueKind.DWord)
+            optionsKey.SetValue(valueName, newValue, Microsoft.Win32.RegistryValueKind.DWord)
         Catch ex As System.Exception
-            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & optionsKey?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
         End Try
     End Sub
 
     Public Sub SaveTalnenoOptionUDWORD(ByVal valueName As String, ByVal newValue As UInteger)
-        Dim talnenoOptionsRegKey_ As Microsoft.Win32.RegistryKey
-        talnenoOptionsRegKey_ = RegistryUtils.TalnenoOptionsRegKey
+        Dim optionsKey As Microsoft.Win32.RegistryKey
+        optionsKey = RegistryUtils.TalnenoOptionsRegKey
         Try
-            talnenoOptionsRegKey_.SetValue(valueName, BitConverter.ToInt32(BitConverter.GetBytes(newValue), 0), Microsoft.Win32.RegistryValueKind.DWord)
+            optionsKey.SetValue(valueName, BitConverter.ToInt32(BitConverter.GetBytes(newValue), 0), Microsoft.Win32.RegistryValueKind.DWord)
         Catch ex As System.Exception
-            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & optionsKey?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
         End Try
     End Sub
 
     Public Sub SaveTalnenoOptionInt64(ByVal valueName As String, ByVal newValue As Int64)
-        Dim talnenoOptionsRegKey_ As Microsoft.Win32.RegistryKey
-        talnenoOptionsRegKey_ = RegistryUtils.TalnenoOptionsRegKey
+        Dim optionsKey As Microsoft.Win32.RegistryKey
+        optionsKey = RegistryUtils.TalnenoOptionsRegKey
         Try
             Dim bytes As Byte()
             ' BitConverter uses machine byte order; on x86 the value 1 is stored as 01 00 00 00 00
             ' 00 00 00.
             bytes = BitConverter.GetBytes(newValue)
-            talnenoOptionsRegKey_.SetValue(valueName, bytes, Microsoft.Win32.RegistryValueKind.Binary)
+            optionsKey.SetValue(valueName, bytes, Microsoft.Win32.RegistryValueKind.Binary)
         Catch ex As System.Exception
-            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & optionsKey?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
         End Try
     End Sub
 
@@ -141,12 +141,12 @@ Public Module RegistryUtils
     End Sub
 
     Public Sub SaveTalnenoOptionString(ByVal valueName As String, ByVal newValue As String)
-        Dim talnenoOptionsRegKey_ As Microsoft.Win32.RegistryKey
-        talnenoOptionsRegKey_ = RegistryUtils.TalnenoOptionsRegKey
+        Dim optionsKey As Microsoft.Win32.RegistryKey
+        optionsKey = RegistryUtils.TalnenoOptionsRegKey
         Try
-            talnenoOptionsRegKey_.SetValue(valueName, newValue, Microsoft.Win32.RegistryValueKind.String)
+            optionsKey.SetValue(valueName, newValue, Microsoft.Win32.RegistryValueKind.String)
         Catch ex As System.Exception
-            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & talnenoOptionsRegKey_?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
+            MsgBoxFuncs.MsgBox(ex.Message & Environment.NewLine & optionsKey?.ToString() & Environment.NewLine & valueName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
         End Try
     End Sub
 
@@ -156,11 +156,11 @@ Public Module RegistryUtils
     ''' missing subkey asserts and nothing is written.
     ''' </summary>
     Public Sub SaveTalnenoOptionString(ByVal subKey As String, ByVal valueName As String, ByVal newValue As String)
-        Dim talnenoOptionsRegKey_ As Microsoft.Win32.RegistryKey
+        Dim optionsKey As Microsoft.Win32.RegistryKey
         Dim regKey As Microsoft.Win32.RegistryKey = Nothing
-        talnenoOptionsRegKey_ = RegistryUtils.TalnenoOptionsRegKey
+        optionsKey = RegistryUtils.TalnenoOptionsRegKey
         Try
-            regKey = talnenoOptionsRegKey_.OpenSubKey(subKey, True)
+            regKey = optionsKey.OpenSubKey(subKey, True)
             Assert.AssertTrue(regKey IsNot Nothing, Assert.AssertIDs.ASSERT_549)
             If (regKey IsNot Nothing) Then
                 regKey.SetValue(valueName, newValue, Microsoft.Win32.RegistryValueKind.String)
@@ -176,11 +176,11 @@ Public Module RegistryUtils
     ''' Same rules as the string overload above, storing a DWORD instead.
     ''' </summary>
     Public Sub SaveTalnenoOptionDWORD(ByVal subKey As String, ByVal valueName As String, ByVal newValue As Integer)
-        Dim talnenoOptionsRegKey_ As Microsoft.Win32.RegistryKey
+        Dim optionsKey As Microsoft.Win32.RegistryKey
         Dim regKey As Microsoft.Win32.RegistryKey = Nothing
-        talnenoOptionsRegKey_ = RegistryUtils.TalnenoOptionsRegKey
+        optionsKey = RegistryUtils.TalnenoOptionsRegKey
         Try
-            regKey = talnenoOptionsRegKey_.OpenSubKey(subKey, True)
+            regKey = optionsKey.OpenSubKey(subKey, True)
             Assert.AssertTrue(regKey IsNot Nothing, Assert.AssertIDs.ASSERT_550)
             If (regKey IsNot Nothing) Then
                 regKey.SetValue(valueName, newValue, Microsoft.Win32.RegistryValueKind.DWord)

@@ -142,16 +142,16 @@ Public Class TalnenoApp
     ''' </summary>
     Private Function SetUDF(ByVal UDFname As String, ByVal UDFtype As Microsoft.Office.Interop.Outlook.OlUserPropertyType, _
                                ByVal newValue As Object, ByVal addUDF As Boolean, ByVal caller As SetUDFcaller) As Boolean
-        Dim UDFadded As Boolean = False
+        Dim UDFwritten As Boolean = False
 
         Dim resultUDF As CheckOrAddUDFresult
         Try
-            UDFadded = WriteUDF(resultUDF, UDFs, UDFname, UDFtype, newValue, addUDF, caller)
+            UDFwritten = WriteUDF(resultUDF, UDFs, UDFname, UDFtype, newValue, addUDF, caller)
         Catch ex As System.Exception
             MsgBoxOK("CTE: " & UDFerrMsg(m_CTE, ex, UDFname, caller), MessageBoxIcon.Exclamation)
         End Try
 
-        Return UDFadded
+        Return UDFwritten
 
     End Function
 

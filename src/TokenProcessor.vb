@@ -72,16 +72,16 @@ Public Class TokenProcessor
     ' in the case of an untimed task this is the start and end of the working day.
 
     ' Establish which template needs to be used.
-    Dim constCTEsubjectTemplate As String = CTEtemplate(CTEcomplete, m_task.TotalWork)
+    Dim CTEsubjectTemplate As String = CTEtemplate(CTEcomplete, m_task.TotalWork)
 
     ' For pinned CTEs add a ^ to the start of template.
     If CTEprops.Pinned Then
       ' The caret is added before tokens are processed, so it is always the first character of the
       ' subject.
-      constCTEsubjectTemplate = "^" & constCTEsubjectTemplate
+      CTEsubjectTemplate = "^" & CTEsubjectTemplate
     End If
 
-    ProcessTokens(constCTEsubjectTemplate, newSubject)
+    ProcessTokens(CTEsubjectTemplate, newSubject)
 
     Return (StrComp(newSubject,
                     m_CTE.Subject, CompareMethod.Binary) <> 0)
@@ -171,9 +171,9 @@ Public Class TokenProcessor
         result = m_realEnd.ToString("t")
 
       Case "Task%Complete"
-        Dim Complete As Double = CalculatedPercentComplete()
-        If GlobalFuncs.DblNotEqZero(Complete) Then
-          result = Convert.ToInt32(Complete).ToString() & RegionalSettings.g_percentSymbol
+        Dim percentComplete As Double = CalculatedPercentComplete()
+        If GlobalFuncs.DblNotEqZero(percentComplete) Then
+          result = Convert.ToInt32(percentComplete).ToString() & RegionalSettings.g_percentSymbol
         End If
 
       Case "TaskTotalWork"
@@ -269,9 +269,9 @@ Public Class TokenProcessor
 
       ' Only a marker is added when there is at least one attachment.
       Case "TaskAttach"
-        Dim attach As Object = m_task.Attachments
+        Dim attach As Outlook.Attachments = m_task.Attachments
         If attach IsNot Nothing Then
-          If CType(attach, Outlook.Attachments).Count > 0 Then
+          If attach.Count > 0 Then
             result = "[A]"
           End If
         End If
@@ -304,11 +304,11 @@ Public Class TokenProcessor
     ' This is a copy of code in the datagridview.
 
     Dim d As Double = 100.0 ' Default to 100%
-    Dim WorkDone As Integer = m_task.PercentComplete
+    Dim percentComplete As Integer = m_task.PercentComplete
     Dim totalWork As Integer = m_task.TotalWork
 
     If totalWork = 0 Then
-      If WorkDone < 100 Then
+      If percentComplete < 100 Then
         d = 0.0
       End If
     Else

@@ -49,8 +49,7 @@ Friend Module Win32
   ''' window of the class exists.
   ''' </summary>
   Public Function FindWindowByClass(ByVal lpClassName As String) As IntPtr
-    Dim noWindow As New IntPtr(0)
-    Return FindWindowByClass(lpClassName, noWindow)
+    Return FindWindowByClass(lpClassName, NULL)
   End Function
 
   'Retrieves the class name of the specified window
