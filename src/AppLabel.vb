@@ -100,28 +100,28 @@ Public Class AppLabel
     ''' </summary>
     Private Sub ParseLabelMap(ByVal strLabelMap As String)
         'Definitive representation of XML setting LabelMap is described in the variable above.
-        Dim isZero As Integer = 0
+        Dim fieldCount As Integer = 0
         Dim csv As String() = StringLib.CSVparse(strLabelMap, ","c)
-        If csv IsNot Nothing Then isZero = csv.Length
-        If isZero > 0 Then
-            Assert.AssertTrue(GlobalFuncs.IsEven(isZero), Assert.AssertIDs.ASSERT_721)
-            If GlobalFuncs.IsOdd(isZero) Then isZero = isZero - 1
+        If csv IsNot Nothing Then fieldCount = csv.Length
+        If fieldCount > 0 Then
+            Assert.AssertTrue(GlobalFuncs.IsEven(fieldCount), Assert.AssertIDs.ASSERT_721)
+            If GlobalFuncs.IsOdd(fieldCount) Then fieldCount = fieldCount - 1
 
-            ReDim m_catMap(isZero \ 2 - 1)
-            ReDim m_labelMap(isZero \ 2 - 1)
+            ReDim m_catMap(fieldCount \ 2 - 1)
+            ReDim m_labelMap(fieldCount \ 2 - 1)
             'Parse the 'label map' string into the arrays above
-            For colour As Integer = 0 To isZero - 2 Step 2
+            For i As Integer = 0 To fieldCount - 2 Step 2
                 Dim col As Integer
-                If Integer.TryParse(csv(colour + 1), col) Then    'Outlook category
+                If Integer.TryParse(csv(i + 1), col) Then    'Outlook category
                     ' An out-of-range label is still stored after the message.
                     Assert.AssertTrue(col >= LabelConstants.MIN_LABEL And col <= LabelConstants.MAX_LABEL, Assert.AssertIDs.ASSERT_723)
-                    Dim label As String = CStr(csv(colour)).ToLower()  'Talneno label or task attribute
-                    m_catMap(colour \ 2) = label
-                    m_labelMap(colour \ 2) = col
+                    Dim label As String = csv(i).ToLower()  'Talneno label or task attribute
+                    m_catMap(i \ 2) = label
+                    m_labelMap(i \ 2) = col
                 End If 'end if integer
-            Next 'end for colour
+            Next 'end for i
 
-        End If 'end if isZero
+        End If 'end if fieldCount
     End Sub
 
     ''' <summary>
@@ -130,17 +130,17 @@ Public Class AppLabel
     ''' </summary>
     Public Function GetLabel(ByVal taskProps As TalnenoTask, ByVal CTEcomplete As Boolean) As Integer
         'This is the GetLabel() function that is invoked for an initialised task.
-        Dim zero_label As Integer = -1
+        Dim result As Integer = -1
         If m_labelMap IsNot Nothing Then
             Dim totmap As Integer = m_labelMap.Length
-            Dim app As Outlook.TaskItem = taskProps.Task
+            Dim task As Outlook.TaskItem = taskProps.Task
             ' The appended separator lets the last category be found as name plus separator, the
             ' same as the others.
-            Dim allCats As String = OutlookLib.GetTaskCategories(app).ToLower + RegionalSettings.g_listSep
+            Dim allCats As String = OutlookLib.GetTaskCategories(task).ToLower + RegionalSettings.g_listSep
             'Loop through the map and return the label of the first entry that matches the task
-            For tsk As Integer = 0 To totmap - 1
-                Dim label As String = m_catMap(tsk)             'the Talneno 'atttribute' or Outlook category name
-                zero_label = m_labelMap(tsk)                    'The task properties are matched, this colour is set
+            For i As Integer = 0 To totmap - 1
+                Dim label As String = m_catMap(i)             'the Talneno 'atttribute' or Outlook category name
+                result = m_labelMap(i)                    'The task properties are matched, this colour is set
                 ' Category names are matched on lowercased text. Hours and project are compared
                 ' case-insensitively. "<Not Started Tasks>" matches any task for which CTEcomplete
                 ' is False.
@@ -148,13 +148,13 @@ Public Class AppLabel
                         (StrComp(Left(label, m_hrsPrefix.Length), m_hrsPrefix, CompareMethod.Text) = 0 AndAlso StrComp(taskProps.WorkingHours, label.Substring(m_hrsPrefix.Length), CompareMethod.Text) = 0) OrElse _
                         (StrComp(Left(label, m_projPrefix.Length), m_projPrefix, CompareMethod.Text) = 0 AndAlso StrComp(taskProps.TaskProject, label.Substring(m_projPrefix.Length), CompareMethod.Text) = 0) OrElse _
                         (label = m_taskAtts(0) AndAlso Not CTEcomplete) OrElse (label = m_taskAtts(1) AndAlso CTEcomplete) OrElse _
-                        (label = m_taskAtts(2) AndAlso app.Importance = Outlook.OlImportance.olImportanceLow) OrElse (label = m_taskAtts(3) AndAlso app.Importance = Outlook.OlImportance.olImportanceNormal) OrElse (label = m_taskAtts(4) AndAlso app.Importance = Outlook.OlImportance.olImportanceHigh) OrElse _
-                        (label = m_taskAtts(5) AndAlso OutlookLib.IsMilestone(app)) Then Exit For
-                zero_label = 0                                  'Default colour:None is returned if the match doesn't succeed
+                        (label = m_taskAtts(2) AndAlso task.Importance = Outlook.OlImportance.olImportanceLow) OrElse (label = m_taskAtts(3) AndAlso task.Importance = Outlook.OlImportance.olImportanceNormal) OrElse (label = m_taskAtts(4) AndAlso task.Importance = Outlook.OlImportance.olImportanceHigh) OrElse _
+                        (label = m_taskAtts(5) AndAlso OutlookLib.IsMilestone(task)) Then Exit For
+                result = 0                                  'Default colour:None is returned if the match doesn't succeed
             Next
-            Assert.AssertTrue(zero_label >= LabelConstants.MIN_LABEL And zero_label <= LabelConstants.MAX_LABEL, Assert.AssertIDs.ASSERT_724)
+            Assert.AssertTrue(result >= LabelConstants.MIN_LABEL And result <= LabelConstants.MAX_LABEL, Assert.AssertIDs.ASSERT_724)
         End If
-        Return zero_label
+        Return result
     End Function
 
     ''' <summary>
@@ -164,19 +164,19 @@ Public Class AppLabel
     Public Function GetLabel(ByVal CTEcomplete As Boolean) As Integer
         'Get the label for the task attributes 'not started tasks' and 'completed tasks' only.
         'The user may reset the label map and label value for these attributes.
-        Dim zero_label As Integer = -1
+        Dim result As Integer = -1
         If m_labelMap IsNot Nothing Then
             Dim totmap As Integer = m_labelMap.Length
             'Match the completion state of the task to the label map
-            For tsk As Integer = 0 To totmap - 1
-                Dim label As String = m_catMap(tsk)             'the Talneno 'atttribute' or Outlook category name
-                zero_label = m_labelMap(tsk)               'The task properties are matched, this colour is set
+            For i As Integer = 0 To totmap - 1
+                Dim label As String = m_catMap(i)             'the Talneno 'atttribute' or Outlook category name
+                result = m_labelMap(i)               'The task properties are matched, this colour is set
                 If (label = m_taskAtts(0) AndAlso Not CTEcomplete) OrElse (label = m_taskAtts(1) AndAlso CTEcomplete) Then Exit For
-                zero_label = 0                                  '0 = Null label::None
+                result = 0                                  '0 = Null label::None
             Next
-            Assert.AssertTrue(zero_label >= LabelConstants.MIN_LABEL And zero_label <= LabelConstants.MAX_LABEL, Assert.AssertIDs.ASSERT_725)
+            Assert.AssertTrue(result >= LabelConstants.MIN_LABEL And result <= LabelConstants.MAX_LABEL, Assert.AssertIDs.ASSERT_725)
         End If
-        Return zero_label
+        Return result
     End Function
 
     ''' <summary>

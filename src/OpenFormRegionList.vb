@@ -127,13 +127,10 @@ Public Class OpenFormRegionList
     ''' </summary>
     Private Function AsString() As String
         Dim retStr As String = ""
-        Dim idx As Integer
         Dim formReg As OpenFormRegion
 
         Try
-            idx = -1
             For Each formReg In m_formRegionList
-                idx += 1
                 retStr = retStr & "  " & formReg.SafeSubject & ControlChars.NewLine
             Next
 

@@ -18,7 +18,7 @@ Public Class OpenTask
   Private m_origConstraint As String
   Private m_thisSeqID As String
   ''' <summary>
-  ''' #1/1/4501# means no timestamp is held. This also applies to m_ignoreUnset.
+  ''' InvalidDateValue (1/1/4501) means no timestamp is held. This also applies to m_ignoreUnset.
   ''' </summary>
   Private m_TotalWorkRestored As DateTime
   Private m_ignoreUnset As DateTime
@@ -115,8 +115,8 @@ Public Class OpenTask
     End If
     m_origConstraint = OutlookLib.GetRawConstraint(m_taskProps)
     m_thisSeqID = Me.m_taskProps.SeqID
-    m_TotalWorkRestored = #1/1/4501#
-    m_ignoreUnset = #1/1/4501#
+    m_TotalWorkRestored = InvalidDateValue
+    m_ignoreUnset = InvalidDateValue
 
     m_prevProj = m_taskProps.TaskProject
     m_origCategories = m_task.Categories
@@ -211,8 +211,7 @@ Public Class OpenTask
     Dim updateOK As Boolean = True
     Dim taskBase As Outlook.TaskItem
     Dim msg As String
-    Dim e As Exception
-    Dim ite As Outlook.Items
+    Dim items As Outlook.Items
     Dim checkTask As TalnenoTask
     Dim msgFmt As String
     Dim id As String
@@ -222,10 +221,10 @@ Public Class OpenTask
       id = m_task.EntryID
       parentFolder = OutlookObjLib.GetParent(m_task)
       If (parentFolder IsNot Nothing) Then
-        ite = parentFolder.Items
+        items = parentFolder.Items
         ' Every item in the folder holding this SeqID loses it. All except this task are saved
         ' here, because this task is saved by the write that called this.
-        For Each taskBase In ite
+        For Each taskBase In items
           checkTask = New TalnenoTask(taskBase)
 
           If (checkTask.SeqIDexists) Then
@@ -242,11 +241,10 @@ Public Class OpenTask
                 ' A failed save is reported, and the loop goes on with the remaining items. The
                 ' False result then cancels the current save.
                 updateOK = False
-                e = ex
                 msgFmt = "There was an error trying to update the constraint information on task ""<subj>""<Rtn>Has this task been moved or deleted, or is it currently being edited in a form or in Outlook's task table view?"
                 msg = Replace(msgFmt, "<Rtn>", vbNewLine)
                 msg = Replace(msg, "<subj>", taskBase.Subject) & vbNewLine
-                msg &= e.ToString()
+                msg &= ex.ToString()
                 MsgBoxOK(msg, MessageBoxIcon.Warning)
               End Try
             End If
@@ -283,7 +281,7 @@ Public Class OpenTask
     Dim conDate As DateTime
     Dim setDue As Boolean
     Dim setStart As Boolean
-    Dim updateStarAndDue As Boolean
+    Dim updateStartAndDue As Boolean
     Dim currCon As Integer
 
     ' While this flag is set, ProcessOutlookReminderChange shows no alert. Moving start or due
@@ -293,9 +291,9 @@ Public Class OpenTask
     If (OutlookLib.DateIsSet(conDate)) Then
       setStart = False
       setDue = False
-      updateStarAndDue = TalnenoSetting.updateStartAndDue
-      If (updateStarAndDue) Then
-        currCon = CInt(OutlookLib.CurrentConstraint(m_taskProps, False))
+      updateStartAndDue = TalnenoSetting.updateStartAndDue
+      If (updateStartAndDue) Then
+        currCon = OutlookLib.CurrentConstraint(m_taskProps, False)
 
         ' Constraint codes 0 and 1 are handled as start constraints and higher codes as finish
         ' constraints; with none, the previous constraint decides. A task date moves only if it
@@ -738,7 +736,6 @@ Public Class OpenTask
   Public Sub SetWorkingHours(ByVal onlyIfBlank As Boolean)
 
     Dim calName As String
-    Dim DQcalName As String
     Dim matchOption As TalnenoSetting.WKING_HRS_MATCH
     Dim catString As String
     Dim listSepWS As String
@@ -754,17 +751,16 @@ Public Class OpenTask
           ' Now also handle the case where the project or categories have been changed, effectively by the user
           ' and so the working hours associated with either property can then be altered
           matchOption = TalnenoSetting.matchHours
-          DQcalName = calName
           ' Hours that came from the previous project or categories are re-matched after those
           ' fields change. Hours set any other way are left alone.
-          If (StrComp(DQcalName, m_prevProj, CompareMethod.Text) = 0) Then
+          If (StrComp(calName, m_prevProj, CompareMethod.Text) = 0) Then
             If (matchOption <> TalnenoSetting.WKING_HRS_MATCH.MATCH_NONE And matchOption <> TalnenoSetting.WKING_HRS_MATCH.MATCH_CAT_ONLY) Then
               MatchHoursOnProject()
             End If
           Else
             listSepWS = RegionalSettings.g_listSep & " "
             catString = listSepWS & m_prevCats & listSepWS
-            If (InStr(1, catString, DQcalName, CompareMethod.Text) > 0) Then
+            If (InStr(1, catString, calName, CompareMethod.Text) > 0) Then
               If (matchOption <> TalnenoSetting.WKING_HRS_MATCH.MATCH_NONE And matchOption <> TalnenoSetting.WKING_HRS_MATCH.MATCH_PROJ_ONLY) Then
                 MatchHoursOnCategory()
               End If
@@ -802,7 +798,6 @@ Public Class OpenTask
   Public Function SplitA1(ByRef letter As String, ByRef number As Integer) As Boolean
     ' A1 must be a string starting with a character in the range A-Z followed by a string that constitutes a positive integer
     Dim sA1 As String
-    Dim sAlpha As String
     Dim sNum As String
     Dim isOK As Boolean = True
 
@@ -943,7 +938,6 @@ Public Class OpenTask
   '====================================================================================================
   Private Function TaskOpenInFormRegion() As Boolean
     Dim seqID As String
-    Dim EntryID As String
     Dim saveSeqID As String
     Dim savedEntryID As String
     Dim isInList As Boolean = False
@@ -975,7 +969,6 @@ Public Class OpenTask
   Private Sub m_task_PropertyChange(ByVal Name As String) Handles m_task.PropertyChange
     Dim recalc As Boolean
     Dim totWk As Integer
-    Dim prevWk As Integer
 
     ' While set, this handler, the custom-property handler and the write handler all return at
     ' once. It is set when a recurring task's due date has moved past the one seen at open or at
@@ -1001,7 +994,7 @@ Public Class OpenTask
         If (m_task.TotalWork > 0 And m_origTotalWork = 0) Then
           ' Disable TotalWork change because we have just set it in write event
           m_origTotalWork = 1
-          If (m_TotalWorkRestored <> #1/1/4501# And (Now - m_TotalWorkRestored).TotalSeconds <= 1) Then
+          If (m_TotalWorkRestored <> InvalidDateValue And (Now - m_TotalWorkRestored).TotalSeconds <= 1) Then
             Exit Select
           End If
           ' The time IgnoreTask was cleared is recorded so that an Ignore Task = True arriving
@@ -1009,7 +1002,7 @@ Public Class OpenTask
           m_ignoreUnset = Now()
           m_taskProps.SetIgnoreTask(False, SetUDFcaller.SetUDF_18)
           m_taskProps.SetTaskInit(TalnenoTask.TASK_INIT.TI_IGNORE_DONE, SetUDFcaller.SetUDF_89)
-          m_TotalWorkRestored = #1/1/4501#
+          m_TotalWorkRestored = InvalidDateValue
         End If
       Case "ActualWork"
         recalc = True
@@ -1081,8 +1074,8 @@ Public Class OpenTask
       Case "Ignore Task"
         ' Reverts an Ignore Task set to True that comes straight after the TotalWork handler
         ' cleared it, then clears the timestamp so this happens only once.
-        If (m_ignoreUnset <> #1/1/4501# And m_taskProps.IgnoreTask And (Now - m_ignoreUnset).TotalSeconds <= 0) Then
-          m_ignoreUnset = #1/1/4501#
+        If (m_ignoreUnset <> InvalidDateValue And m_taskProps.IgnoreTask And (Now - m_ignoreUnset).TotalSeconds <= 0) Then
+          m_ignoreUnset = InvalidDateValue
           Me.m_taskProps.SetIgnoreTask(False, SetUDFcaller.SetUDF_15)
         End If
       Case "A1"
@@ -1122,7 +1115,6 @@ Public Class OpenTask
   '====================================================================================================
   Private Sub m_task_Write(ByRef Cancel As Boolean) Handles m_task.Write
     Dim conType As OutlookLib.TASK_CONSTRAINT
-    Dim msg As String
     Dim isRecurring As Boolean
     Dim origIgnoreTask As Boolean
     Dim saveIsOK As Boolean
@@ -1133,7 +1125,6 @@ Public Class OpenTask
     Dim isInFormRegion As Boolean
     Dim maxTimeMsg As String
 
-    Dim tmpTime As DateTime
 
     If (m_skipOccurrenceDetected) Then
       Return
@@ -1152,8 +1143,8 @@ Public Class OpenTask
       'this assures that no rogue scheduler code will modify ConstraintDate and ConstraintTime
       m_taskProps.ClearConstraintDate(SetUDFcaller.SetUDF_9)
       m_taskProps.ClearConstraintTime(SetUDFcaller.SetUDF_10)
-      m_taskProps.SetWorkTo(#1/1/4501#, SetUDFcaller.SetUDF_11)
-      m_taskProps.SetWorkToTime(#1/1/4501#, SetUDFcaller.SetUDF_12)
+      m_taskProps.SetWorkTo(InvalidDateValue, SetUDFcaller.SetUDF_11)
+      m_taskProps.SetWorkToTime(InvalidDateValue, SetUDFcaller.SetUDF_12)
       If Not isRecurring Then
         m_taskProps.ClearConstraintTime(SetUDFcaller.SetUDF_13)
       End If

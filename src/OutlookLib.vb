@@ -69,7 +69,7 @@ Public Module OutlookLib
         Dim res As Boolean = False
 
         If theDate > Date.MinValue Then
-            res = (theDate <> #1/1/4501#)
+            res = (theDate <> InvalidDateValue)
         End If
 
         Return (res)

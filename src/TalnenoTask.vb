@@ -535,7 +535,7 @@ Public Class TalnenoTask
     Public Function ClearActualStart(ByVal caller As SetUDFcaller) As Boolean
         ' 1 January 4501 is the date Outlook treats as "None", so the field shows as empty rather
         ' than holding a real date. The other Clear methods use the same value.
-        Return SetActualStart(#1/1/4501#, caller)
+        Return SetActualStart(InvalidDateValue, caller)
     End Function
 
     Public ReadOnly Property ScheduledStart() As DateTime
@@ -549,7 +549,7 @@ Public Class TalnenoTask
     End Function
 
     Public Function ClearScheduledStart(ByVal caller As SetUDFcaller) As Boolean
-        Return SetScheduledStart(#1/1/4501#, caller)
+        Return SetScheduledStart(InvalidDateValue, caller)
     End Function
 
     Public ReadOnly Property ScheduledEnd() As DateTime
@@ -563,7 +563,7 @@ Public Class TalnenoTask
     End Function
 
     Public Function ClearScheduledEnd(ByVal caller As SetUDFcaller) As Boolean
-        Return SetScheduledEnd(#1/1/4501#, caller)
+        Return SetScheduledEnd(InvalidDateValue, caller)
     End Function
 
     Public ReadOnly Property WeekCommencing() As DateTime
@@ -577,7 +577,7 @@ Public Class TalnenoTask
     End Function
 
     Public Function ClearWeekCommencing(ByVal caller As SetUDFcaller) As Boolean
-        Return SetWeekCommencing(#1/1/4501#, caller)
+        Return SetWeekCommencing(InvalidDateValue, caller)
     End Function
 
     Public ReadOnly Property ConstraintDate() As DateTime
@@ -591,7 +591,7 @@ Public Class TalnenoTask
     End Function
 
     Public Function ClearConstraintDate(ByVal caller As SetUDFcaller) As Boolean
-        Return SetConstraintDate(#1/1/4501#, caller)
+        Return SetConstraintDate(InvalidDateValue, caller)
     End Function
 
     Public ReadOnly Property ConstraintTime() As DateTime
@@ -605,7 +605,7 @@ Public Class TalnenoTask
     End Function
 
     Public Function ClearConstraintTime(ByVal caller As SetUDFcaller) As Boolean
-        Return SetConstraintTime(#1/1/4501#, caller)
+        Return SetConstraintTime(InvalidDateValue, caller)
     End Function
 
     Public ReadOnly Property WorkTo() As DateTime

@@ -413,7 +413,7 @@ Then
         If numValues > 0 Then
             If sort Then bubbleSort(values)
             For nxt As Integer = 0 To UBound(values)
-                CType(combo, Global.Microsoft.Office.Interop.Outlook._OlkComboBox).AddItem(values(nxt))
+                combo.AddItem(values(nxt))
             Next
         End If
     End Sub
@@ -593,7 +593,7 @@ Then
         Dim lab As OlkLabel = GetLabel(labelName)
         If lab IsNot Nothing Then
             Dim entry As String = GetTextBox(controlName).Text
-            Dim inHours As Boolean
+            Dim showLegend As Boolean
             Dim hyph As String = Strings.Right(entry, 2)
             Dim hyphdot As String = Strings.Right(entry, 3)
             If hyph = " m" Or hyph = " h" Or hyph = " t" Or hyph = " u" _
@@ -605,8 +605,7 @@ Then
                           Or InStr(1, entry, " std", CompareMethod.Text) > 0 _
                           Or InStr(1, entry, " tim", CompareMethod.Text) > 0 _
                           Or Strings.Right(entry, 3) = " h." Then
-                ' Here, inHours means the legend is shown.
-                inHours = False
+                showLegend = False
             Else
                 If value = 60 Then
                     lab.Caption = "(1 hour)"
@@ -616,9 +615,9 @@ Then
                     If Len(hours) > 8 Then hours = FormatNumber(value / 60, 2, TriState.True, TriState.False, TriState.True)
                     lab.Caption = "(" & hours & " hours)"
                 End If
-                inHours = True
+                showLegend = True
             End If
-            SetControlVisible(lab, inHours)
+            SetControlVisible(lab, showLegend)
             lab = Nothing
         End If
     End Sub
@@ -790,13 +789,13 @@ Then
     Private Sub PopulateTaskList(ByVal mode As POPULATE_LIST)
         Dim parentFolder As Folder = OutlookObjLib.GetParent(m_task)
         If parentFolder Is Nothing Then Return
-        Dim ite As Items = parentFolder.Items
-        Dim taskInfo(ite.Count, 2) As String
+        Dim items As Items = parentFolder.Items
+        Dim taskInfo(items.Count, 2) As String
         Dim nRows As Integer = 0
         Dim numSelected As Integer = 0
         Dim checkTask As TalnenoTask
 
-        For Each taskBase As TaskItem In ite
+        For Each taskBase As TaskItem In items
             checkTask = New TalnenoTask(taskBase)
             If taskBase.EntryID <> m_task.EntryID AndAlso taskBase.Status <> OlTaskStatus.olTaskComplete _
                     AndAlso Not taskBase.IsRecurring AndAlso taskBase.Ownership <> OlTaskOwnership.olDelegatedTask _
@@ -1139,7 +1138,7 @@ Then
     Private Sub fmWorkToTime_AfterUpdate() Handles fmWorkToTime.AfterUpdate
         If HasConstraint(m_taskProps.Constraint) Then
             ' 1/1/4501 is the date Outlook uses for "None".
-            If checkIfNone(m_task.Subject, m_taskProps.WorkToTime, "Work between time") Then m_taskProps.SetWorkToTime(#1/1/4501#, SetUDFcaller.SetUDF_88)
+            If checkIfNone(m_task.Subject, m_taskProps.WorkToTime, "Work between time") Then m_taskProps.SetWorkToTime(InvalidDateValue, SetUDFcaller.SetUDF_88)
         End If
     End Sub
 
