@@ -72,7 +72,7 @@ Public Class CTEChangeTracker
     ''' <remarks>Test: Drop a recurring appointment from changeTest cal to trash.
     ''' Restore from deleted items.</remarks>
     Private Sub m_calendarItems_ItemChange(ByVal Item As Object) Handles m_calendarItems.ItemChange
-        Const THIS_FAME As String = "m_calendarItems_ItemChange"
+        Const PROC_NAME As String = "m_calendarItems_ItemChange"
 
         DB.DBX.debugOutln("m_calendarItems_ItemChange entry: " & OutlookObjLib.SafeSubject(Item))
         ' Records the last step reached. It is reported with any error to show where the failure
@@ -140,13 +140,13 @@ Public Class CTEChangeTracker
                 ' Reached only for COM errors other than object-not-found. Errors from an item
                 ' that vanished mid-handler are dropped silently.
                 Dim info As String = OutlookObjLib.SafeSubject(Item) & ": Stage " & stage.ToString
-                MsgBoxEx(THIS_FAME, info, ex)
+                MsgBoxEx(PROC_NAME, info, ex)
             End If
 
         Catch ex As Exception
             ' Every error is reported, never rethrown, so no exception leaves the event handler.
             Dim info As String = OutlookObjLib.SafeSubject(Item) & ": Stage " & stage.ToString
-            MsgBoxEx(THIS_FAME, info, ex)
+            MsgBoxEx(PROC_NAME, info, ex)
         End Try
 
         ' The exit trace runs whether or not an error was caught.
@@ -293,16 +293,16 @@ Public Class CTEChangeTracker
                 'Mark the CTE as having been edited by Talneno. Otherwise it would be
                 'rejected by implied user edit test in TalnenoApp.HandleUserEdit().
 
-                'UDFCreatedByTalneNo is also used as a timestamp marker which tells the item
+                'UDFCreatedByTalneno is also used as a timestamp marker which tells the item
                 'checker when the CTE 'should have been' moved or deleted in order to reflect
                 'a change in time allocated or completed for the task.
-                Dim newUDFCreatedByTalneNo As Integer = 0
+                Dim newUDFCreatedByTalneno As Integer = 0
                 ' When the entry is cleared, or keepProgressRecord is off, 0 is stored.
                 If IsComplete And TalnenoSetting.keepProgressRecord Then
                     'Force move/delete at next item-check
-                    newUDFCreatedByTalneNo = -1
+                    newUDFCreatedByTalneno = -1
                 End If
-                CTEprops.SetCreatedByTalneno(newUDFCreatedByTalneNo, SetUDFcaller.SetUDF_27)
+                CTEprops.SetCreatedByTalneno(newUDFCreatedByTalneno, SetUDFcaller.SetUDF_27)
 
                 'Make sure the CTE appears as complete/incomplete in the calendar.
                 'Otherwise, you have to wait until next item check or OL restart for the looks to change.

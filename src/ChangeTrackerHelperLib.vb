@@ -283,7 +283,7 @@ Module ChangeTrackerHelperLib
             ByVal sort As CTE_LIST_SORT _
     )
         Assert.AssertTrue(calFolder.DefaultItemType = OlItemType.olAppointmentItem, _
-               calFolder.DefaultItemType.ToString & " " & OutlookLib.SafeName(CObj(calFolder)), _
+               calFolder.DefaultItemType.ToString & " " & OutlookLib.SafeName(calFolder), _
                Assert.AssertIDs.ASSERT_730)
 
         Try
@@ -373,7 +373,7 @@ Module ChangeTrackerHelperLib
         If calFolder Is Nothing Then Exit Sub
 
         Assert.AssertTrue(calFolder.DefaultItemType = OlItemType.olAppointmentItem, _
-               calFolder.DefaultItemType.ToString & " " & OutlookLib.SafeName(CObj(calFolder)), _
+               calFolder.DefaultItemType.ToString & " " & OutlookLib.SafeName(calFolder), _
                Assert.AssertIDs.ASSERT_738)
 
         Try
@@ -547,7 +547,7 @@ Module ChangeTrackerHelperLib
         Try
             remaining = DurationOfRemainingNotStartedCTEs( _
                             taskProps, CTE.TaskEntryID, _
-                            CType(GetParent(CTE.Appointment), MAPIFolder))
+                            GetParent(CTE.Appointment))
         Catch ex As System.Exception
             MsgBoxEx("DurationOfRemainingNotStartedCTEsB", "", ex)
         End Try

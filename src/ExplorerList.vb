@@ -102,7 +102,7 @@ Public Class ExplorerTracker
     ' http://msdn.microsoft.com/en-us/library/aa189887.aspx
     ' http://www.codeproject.com/KB/office/Custom_Outlook_Toolbar.aspx
     ' http://support.microsoft.com/kb/288559
-    If (OutlookSetting.OutlookVersionNo = 12) AndAlso (m_btnTalneno Is Nothing) Then
+    If (OutlookSetting.OutlookVersionNo = OutlookSetting.OUTLOOK_2007) AndAlso (m_btnTalneno Is Nothing) Then
       Dim cmdBars As Office.CommandBars = m_explorer.CommandBars
       If cmdBars IsNot Nothing Then
         ' Check id the CmdBar has already been created.

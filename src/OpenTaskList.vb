@@ -630,29 +630,29 @@ Public Class OpenTaskList
                         Else
                             ' check if Talneno folder is used.
                             Dim entryID As String
-                            Dim parentEntryID As String
+                            Dim talnenoFolderEntryID As String
 
                             stage = 7
                             entryID = parent.EntryID()
-                            parentEntryID = m_TalnenoTaskFolderEntryID
+                            talnenoFolderEntryID = m_TalnenoTaskFolderEntryID
                             stage = 8
                             ' With no Talneno folder configured, the default Tasks folder is the
                             ' one that counts. The folder fetched at stage 4 is reused if present.
-                            If String.IsNullOrEmpty(parentEntryID) Then
+                            If String.IsNullOrEmpty(talnenoFolderEntryID) Then
                                 stage = 10
                                 If taskFolder Is Nothing Then
                                     taskFolder = GlobalLists.g_nameSpace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderTasks)
                                 End If
                                 stage = 12
                                 If Not (taskFolder Is Nothing) Then
-                                    parentEntryID = taskFolder.EntryID
+                                    talnenoFolderEntryID = taskFolder.EntryID
                                 End If
                                 stage = 14
                             End If
                             ' StrComp with CompareMethod.Text compares the EntryID strings
                             ' case-insensitively. Either the Talneno folder or the
                             ' completed-tasks folder qualifies.
-                            If ((0 = StrComp(entryID, parentEntryID, CompareMethod.Text)) OrElse _
+                            If ((0 = StrComp(entryID, talnenoFolderEntryID, CompareMethod.Text)) OrElse _
                                 (0 = StrComp(entryID, m_CompletedTaskFolderEntryID, CompareMethod.Text))) Then
                                 level = InterestLevel.UsesTalnenoFolder
                                 stage = 16

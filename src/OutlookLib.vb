@@ -465,8 +465,8 @@ Public Module OutlookLib
 
                     While table.EndOfTable = False
                         Dim row As Outlook.Row = table.GetNextRow()
-                        Dim catssArray() As Object = CType(row.GetValues(), Object())
-                        Dim cats As String = CStr(catssArray(0))
+                        Dim catsArray() As Object = CType(row.GetValues(), Object())
+                        Dim cats As String = CStr(catsArray(0))
                         If (IsNotNullOrEmpty(cats)) Then
                             ' Outlook joins several categories with ", ".
                             Dim inner() As String = Split(cats, ", ")

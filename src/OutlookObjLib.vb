@@ -122,7 +122,7 @@ Public Module OutlookObjLib
         '
         GetStoreDefaultFolder = Nothing
         ' At version 12 or below Nothing is returned, so callers must handle it.
-        If (OutlookVersionNo > 12) Then
+        If (OutlookVersionNo > OUTLOOK_2007) Then
             Dim storeObj As Object = store          ' late bound call
             GetStoreDefaultFolder = TryCast(storeObj.GetDefaultFolder(folderType), Outlook.Folder)
         End If

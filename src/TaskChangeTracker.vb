@@ -247,8 +247,8 @@ Public Class TaskChangeTracker
                 newTaskEntryID = ""
                 ' Work remaining is worked out first because CalculatedActualWork takes it as its
                 ' last argument. The results are in minutes, like the Outlook work fields.
-                Dim newAW As Integer = OutlookLib.CalculatedWorkRemaining(newTW, taskAW, pcComplete)
-                Dim iWorkDone As Integer = OutlookLib.CalculatedActualWork(newTW, taskAW, pcComplete, newAW)
+                Dim newWR As Integer = OutlookLib.CalculatedWorkRemaining(newTW, taskAW, pcComplete)
+                Dim iWorkDone As Integer = OutlookLib.CalculatedActualWork(newTW, taskAW, pcComplete, newWR)
                 Dim cteFormat As TalnenoTask.CTE_FORM
 
                 cteFormat = taskProps.CTEs
@@ -498,13 +498,13 @@ Public Class TaskChangeTracker
                     ' Get the status alert UDF / Registry value so that we don't re-report this Alert
                     ' if the user has already been through it
                     dt_statusAlert = TalnenoSetting.alertStatus
-                    ' The 262144 bit in alertStatus records that this alert was shown. It is set
+                    ' The AS_CANT_FIND_CTEs bit in alertStatus records that this alert was shown. It is set
                     ' before the dialog, so the alert is not shown again even if the user answers
                     ' No.
-                    If (dt_statusAlert And 262144L) = 0 Then
+                    If (dt_statusAlert And TalnenoSetting.DONT_TELL_ME.AS_CANT_FIND_CTEs) = 0 Then
                         ' user has not been alerted to this state before
                         ' set flag so we don't report this error again
-                        TalnenoSetting.alertStatus = dt_statusAlert Or 262144L
+                        TalnenoSetting.alertStatus = dt_statusAlert Or TalnenoSetting.DONT_TELL_ME.AS_CANT_FIND_CTEs
                         s_alertStr = "Talneno is unable to locate this task's calendar task entries, so it can't " +
                             "update their progress. This is probably because Talneno stopped part way through the " +
                             "reschedule process the last time it was run. However, if it is because the calendar task" +
@@ -674,7 +674,7 @@ Public Class TaskChangeTracker
         ' complete, then a split into 30 done and 30 remaining. All-day CTEs take no time, so they
         ' are marked complete while any work remains to hand out.
         Dim aiCTE As AppointmentItem
-        Dim CTEworkTime, totalWorkTimeSpent, taskWorkTimeSwkDone As TimeSpan
+        Dim CTEworkTime, totalWorkTimeSpent, taskWorkTimeDone As TimeSpan
 
         Dim partiallyCompleteCTEwork As TimeSpan = New TimeSpan(0)
 
@@ -684,7 +684,7 @@ Public Class TaskChangeTracker
         CTEworkTime = New TimeSpan(0)
 
         ' work done by the task
-        taskWorkTimeSwkDone = TimeSpan.FromMinutes(iWorkDone)
+        taskWorkTimeDone = TimeSpan.FromMinutes(iWorkDone)
 
         Try
             Dim ctelist As New List(Of AppointmentItem)
@@ -748,12 +748,12 @@ Public Class TaskChangeTracker
                 End If
 
                 ' work done that is not yet accounted for by the previous CTEs
-                If totalWorkTimeSpent >= taskWorkTimeSwkDone Then
+                If totalWorkTimeSpent >= taskWorkTimeDone Then
                     ' This is the part of the work done not yet handed out to earlier CTEs. It is
                     ' zero once they cover it all.
                     partiallyCompleteCTEwork = New TimeSpan(0)
                 Else
-                    partiallyCompleteCTEwork = taskWorkTimeSwkDone - totalWorkTimeSpent
+                    partiallyCompleteCTEwork = taskWorkTimeDone - totalWorkTimeSpent
                 End If
 
                 ' all day events don't count towards the work time
@@ -826,7 +826,7 @@ Public Class TaskChangeTracker
                 s_disMess = ""
                 ' CTEworkTime is the full length of every timed CTE, including any CTE before it
                 ' was split.
-                s_deltaWork = CTEworkTime - taskWorkTimeSwkDone
+                s_deltaWork = CTEworkTime - taskWorkTimeDone
 
                 If s_deltaWork.Ticks < 0 Then
                     s_deltaWork = s_deltaWork.Negate()
@@ -838,7 +838,7 @@ Public Class TaskChangeTracker
 
                     ' If work done on the CTEs is greater than the work done by the Task and
                     ' the user has marked the task as complete
-                    If taskComplete And CTEworkTime > taskWorkTimeSwkDone Then
+                    If taskComplete And CTEworkTime > taskWorkTimeDone Then
                         If taskProps.CTEeditedAW = False Then
 
                             s_disMess =
@@ -849,7 +849,7 @@ Public Class TaskChangeTracker
                                 "progress record in the calendar, you may want to manually edit one or more of " +
                                 "the task entries in the calendar to account for this."
                         End If
-                    ElseIf totalWorkTimeSpent < taskWorkTimeSwkDone AndAlso TalnenoSetting.keepProgressRecord Then
+                    ElseIf totalWorkTimeSpent < taskWorkTimeDone AndAlso TalnenoSetting.keepProgressRecord Then
 
                         ' the task has more Actual Work than the CTEs account for, in the case where we are
                         ' keeping the record of progress in the calendar
@@ -858,7 +858,7 @@ Public Class TaskChangeTracker
 
                         ' Both sides are minutes. This checks whether the work done is more than
                         ' the task's planned total.
-                        If taskWorkTimeSwkDone.TotalMinutes > taskProps.Task.TotalWork Then
+                        If taskWorkTimeDone.TotalMinutes > taskProps.Task.TotalWork Then
                             s_disMess = s_disMess +
                                 "If the task took longer than expected, and you want to keep an accurate " +
                                 "progress record in the calendar, you may want to manually edit one or more " +
@@ -882,7 +882,7 @@ Public Class TaskChangeTracker
 
                 If StringLib.IsNotNullOrEmpty(s_disMess) Then
                     s_disMess = s_disMess.Replace("<name>", taskProps.Task.Subject)
-                    s_disMess = s_disMess.Replace("<AW>", GlobalFuncs.StrHoursAndMins(taskWorkTimeSwkDone, False, False))
+                    s_disMess = s_disMess.Replace("<AW>", GlobalFuncs.StrHoursAndMins(taskWorkTimeDone, False, False))
                     s_disMess = s_disMess.Replace("<cte-sum>", GlobalFuncs.StrHoursAndMins(totalWorkTimeSpent, False, False))
 
                     MsgBoxFuncs.MsgBoxOK(s_disMess, MessageBoxIcon.Information)

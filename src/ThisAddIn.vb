@@ -263,8 +263,6 @@ Public NotInheritable Class ThisAddIn
 
 
         Try
-            Dim resetCallTimerForConfirmation = m_CTElist.Count
-
             Dim specifiedPin As Boolean = False
             ' Same toggle rule as Complete: only "A" (all pinned) unpins. Every other state,
             ' including an empty one, pins.
@@ -289,7 +287,7 @@ Public NotInheritable Class ThisAddIn
         DB.DBX.debugOutln("btnComplete_Click entry")
 
         Try
-            Dim resetCallTimerForConfirmation = m_CTElist.Count
+            Dim cteCount = m_CTElist.Count
 
             Dim specifiedComplete As Boolean = False
             If Ctrl.Parameter = "N" Or Ctrl.Parameter = "M" Or String.IsNullOrEmpty(Ctrl.Parameter) Then
@@ -311,7 +309,7 @@ Public NotInheritable Class ThisAddIn
 
                 ' For a single entry, ProcessCTEchange is not called here. For more than one, each
                 ' entry is processed right after its save.
-                If resetCallTimerForConfirmation > 1 Then
+                If cteCount > 1 Then
                     CTEChangeTracker.ProcessCTEchange(CTE)
                 End If
             Next
@@ -364,17 +362,16 @@ Public NotInheritable Class ThisAddIn
                 Dim storeID = parts(1)
                 Dim task As Outlook.TaskItem = ChangeTrackerHelperLib.GetTask(entryID, storeID, ChangeTrackerHelperLib.FindTaskID.FT7)
                 If task IsNot Nothing Then
-                    Dim taskla = New TalnenoTask(task)
-                    Dim subtractTime = New TimeSpan()
+                    Dim taskProps = New TalnenoTask(task)
                     ' The time of the task's remaining not-started entries is added to ActualWork
                     ' in minutes. For example, two remaining 45-minute entries add 90. This is
-                    ' computed while taskla is still alive, before it is destructed.
-                    subtractTime = ChangeTrackerHelperLib.DurationOfRemainingNotStartedCTEs(taskla, entryID, parent)
-                    taskla.Destruct(5)
+                    ' computed while taskProps is still alive, before it is destructed.
+                    Dim notStartedDuration As TimeSpan = ChangeTrackerHelperLib.DurationOfRemainingNotStartedCTEs(taskProps, entryID, parent)
+                    taskProps.Destruct(5)
                     task.Complete = specifiedComplete
                     ' Convert.ToInt32 rounds to the nearest whole minute, and an exact half rounds
                     ' to the even number.
-                    task.ActualWork += Convert.ToInt32(subtractTime.TotalMinutes)
+                    task.ActualWork += Convert.ToInt32(notStartedDuration.TotalMinutes)
                     task.Save()
                     task = Nothing
                 End If
@@ -768,11 +765,11 @@ Public NotInheritable Class ThisAddIn
                     ' Entries whose task is missing are skipped without an alert.
                     Dim task = ChangeTrackerHelperLib.GetTask(CTE, ChangeTrackerHelperLib.FindTaskID.FT_NO_ALERT_IF_TASK_NOT_FOUND)
                     If task IsNot Nothing Then
-                        Dim taskla = New TalnenoTask(task)
-                        If ChangeTrackerHelperLib.SetLabel(taskla, cteAppt, CTE.Completed) Then
+                        Dim taskProps = New TalnenoTask(task)
+                        If ChangeTrackerHelperLib.SetLabel(taskProps, cteAppt, CTE.Completed) Then
                             cteAppt.Save()
                         End If
-                        taskla.Destruct(10)
+                        taskProps.Destruct(10)
                     End If
                     CTE.Destruct()
                     cteAppt = TryCast(calItems.FindNext(), AppointmentItem)
@@ -796,9 +793,9 @@ Public NotInheritable Class ThisAddIn
 
         DB.DBX.debugOutln("m_Inspectors_NewInspector entry")
         Try
-            Dim taskString As String = Nothing
+            Dim msgClass As String = Nothing
             Dim itemObj As Object = Inspector.CurrentItem
-            Dim task As Outlook.TaskItem = OpenTaskList.TaskOfInterest(itemObj, OpenTaskList.TOI_CALLER_ID.TOI_1, OutlookLib.ActiveExplorerFolder, taskString)
+            Dim task As Outlook.TaskItem = OpenTaskList.TaskOfInterest(itemObj, OpenTaskList.TOI_CALLER_ID.TOI_1, OutlookLib.ActiveExplorerFolder, msgClass)
 
             If task IsNot Nothing Then
                 GlobalLists.g_openTaskList.AddTask(task, Inspector)
@@ -808,7 +805,7 @@ Public NotInheritable Class ThisAddIn
                 m_currentTask = task
                 m_currentTaskInspector = Inspector
 
-            ElseIf StrComp(taskString, "IPM.Appointment", vbTextCompare) = 0 Then
+            ElseIf StrComp(msgClass, "IPM.Appointment", vbTextCompare) = 0 Then
                 Dim appointment As Outlook.AppointmentItem = itemObj
                 Dim cte As New TalnenoApp(appointment)
                 If cte.IsCTE Then
@@ -848,9 +845,9 @@ Public NotInheritable Class ThisAddIn
             If m_currentTask IsNot Nothing Then
                 ' If TalnenoTask throws, ignoreTask stays True and the page is left unchanged.
                 Try
-                    Dim taskla As New TalnenoTask(m_currentTask)
-                    ignoreTask = taskla.IgnoreTask
-                    taskla.Destruct(11)
+                    Dim taskProps As New TalnenoTask(m_currentTask)
+                    ignoreTask = taskProps.IgnoreTask
+                    taskProps.Destruct(11)
                 Catch ex As System.Exception
 
                 End Try
@@ -861,15 +858,15 @@ Public NotInheritable Class ThisAddIn
 
                 Dim topPage = TalnenoSetting.initialPage
                 Dim open As Boolean = False
-                Dim activatePage As Boolean = False
+                Dim isUnsavedTask As Boolean = False
 
                 ' A task with no EntryID has not been saved yet. It keeps Outlook's default page,
                 ' because open stays False.
                 If String.IsNullOrWhiteSpace(m_currentTask.EntryID) Then
-                    activatePage = True
+                    isUnsavedTask = True
                 End If
 
-                If Not activatePage Then
+                If Not isUnsavedTask Then
                     If topPage = TalnenoSetting.INITIAL_TOP_PAGE.TP_TALNENO Then
                         open = True
                     ElseIf topPage = TalnenoSetting.INITIAL_TOP_PAGE.TP_TASK_IF_NOTES Then
